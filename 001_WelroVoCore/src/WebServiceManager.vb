@@ -89,7 +89,7 @@ Public Class WebServiceManager
         Dim rtn As Boolean
 
         If windowsManager.doesSiteExists("WelroVo") Then
-            Dim WelroVoSite As CommonAPI.RclSite
+            Dim WelroVoSite As CommonAPI.JaltavelSite
             Dim currentState As String
             WelroVoSite = windowsManager.GetSite("WelroVo")
             currentState = windowsManager.GetSiteState("WelroVo").ToString()

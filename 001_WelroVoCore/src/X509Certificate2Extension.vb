@@ -14,6 +14,7 @@ Public Module X509Certificate2Extension
 	''' </summary>
 	''' <param name="certificate">The certificate to set the PIN for.</param>
 	''' <param name="pin">The PIN for the certificate in plain text</param>
+	<System.Runtime.CompilerServices.Extension>
 	Public Sub SetPinForPrivateKey(ByVal certificate As X509.X509Certificate2, ByVal pin As String)
 		If certificate Is Nothing Then
 			Throw New ArgumentNullException("certificate")
