@@ -2,7 +2,16 @@ Imports System.Dynamic
 
 Partial Public Class AppConfiguration
 
+    Private Shared Property _instance As DynamicSettings
 
+    ''' <summary>
+    ''' The one settings object of the process, created on the first call. Settings are read and
+    ''' written on it by name.
+    ''' </summary>
+    Public Shared Function GetInstance() As Object
+        If _instance Is Nothing Then _instance = New DynamicSettings
+        Return _instance
+    End Function
 
     Public Class DynamicSettings
 

@@ -326,7 +326,17 @@ Public Class ESDCFixture
         Return listOfInts.ToArray()
     End Function
 
+    ''' <summary>
+    ''' Whether the card accepts the PIN, verified as IsAvailable does; any failure is False.
+    ''' </summary>
     Function IsPINCorrect(PIN As String) As Boolean Implements ISDCFixture.IsPINCorrect
-
+        Try
+            Dim iSSecureElement As Boolean = False
+            Dim isoReader = GetReader(iSSecureElement)
+            Dim verifyPINResponse = isoReader.Transmit(PINVerify(isoReader, PIN))
+            Return ValidateAPDUResponse(verifyPINResponse.SW1, verifyPINResponse.SW2, verifyPINResponse.StatusWord)
+        Catch ex As Exception
+            Return False
+        End Try
     End Function
 End Class

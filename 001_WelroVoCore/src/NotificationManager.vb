@@ -32,7 +32,7 @@ Public Class NotificationManager
     End Function
 
     Public Function IsServiceRunning() As Boolean Implements IServiceManager.IsServiceRunning
-
+        Return ws.running
     End Function
     Public Function Toggle() As Boolean Implements IServiceManager.Toggle
         ' Runs before any status change, so a relaunch leaves the server untouched.
@@ -85,7 +85,7 @@ Public Class NotificationManager
         End If
     End Function
     Public Sub Start(ipaddress As IPAddress, port As String, connectionLimit As Integer, path As String)
-
+        ws.start(ipaddress, port, connectionLimit, path, ServiceName)
     End Sub
 
     Private Sub IServiceManager_Start() Implements IServiceManager.Start

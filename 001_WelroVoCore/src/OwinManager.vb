@@ -78,7 +78,7 @@ Public Class OwinManager : Implements IServiceManager
                 Dim temp As Object = JsonConvert.DeserializeObject(Of ExpandoObject)(ret)
                 If temp.status <> "ok" Then
                 End If
-                Return CBool(temp)
+                Return temp.status = "ok"
             End If
         Catch ex As Exception
             Return False

@@ -42,6 +42,9 @@ Public Class SmartCardManager
     Public Sub New(ServicePath As String, ServiceExecutable As String, ServiceName As String, Optional IsVirtualSmartCard As Boolean = False)
 
         CardStatus = False
+        If IsVirtualSmartCard Then
+            IsVirtual = True
+        End If
         Me.ServiceExecutable = ServiceExecutable
         Me.ServicePath = ServicePath
         Me.ServiceName = ServiceName

@@ -22,6 +22,11 @@ Public Class TaxAuthorityCommander
     Public Shared Property cn As String = "ZR63 Rcl Syst d.o.o."
 
     ''' <summary>
+    ''' Base address of the TaxCore API, ending with a slash.
+    ''' </summary>
+    Public Shared Property ApiAddress As String = "https://api.sandbox.suf.purs.gov.rs/"
+
+    ''' <summary>
     ''' FindBySubjectName matches a substring of the subject, and validOnly True keeps only
     ''' certificates that pass chain validation. The first match is returned, or Nothing if none
     ''' match. OpenExistingOnly throws if the store does not exist.
@@ -66,7 +71,7 @@ Public Class TaxAuthorityCommander
             handler.ClientCertificateOptions = ClientCertificateOption.Manual
             handler.ClientCertificates.Add(cert)
 
-            Dim uri = "https://api.sandbox.suf.purs.gov.rs/"
+            Dim uri = ApiAddress
             ' 3072 is the value of SecurityProtocolType.Tls12. These ServicePointManager settings
             ' are process-wide and apply to connections opened after this point, including those
             ' from other methods.
@@ -161,7 +166,7 @@ Public Class TaxAuthorityCommander
             handler.ClientCertificateOptions = ClientCertificateOption.Manual
             handler.ClientCertificates.Add(cert)
 
-            Dim uri = "https://api.sandbox.suf.purs.gov.rs/"
+            Dim uri = ApiAddress
             ServicePointManager.SecurityProtocol = 3072
             ServicePointManager.Expect100Continue = True
             ServicePointManager.DefaultConnectionLimit = 9999
@@ -192,7 +197,7 @@ Public Class TaxAuthorityCommander
 
         Using handler As New WebRequestHandler()
 
-            Dim uri = "https://api.sandbox.suf.purs.gov.rs/"
+            Dim uri = ApiAddress
             ServicePointManager.SecurityProtocol = 3072
             ServicePointManager.Expect100Continue = True
             ServicePointManager.DefaultConnectionLimit = 9999
@@ -232,7 +237,7 @@ Public Class TaxAuthorityCommander
 
         Using handler As New WebRequestHandler()
 
-            Dim uri = "https://api.sandbox.suf.purs.gov.rs/"
+            Dim uri = ApiAddress
             ServicePointManager.SecurityProtocol = 3072
             ServicePointManager.Expect100Continue = True
             ServicePointManager.DefaultConnectionLimit = 9999
@@ -265,7 +270,7 @@ Public Class TaxAuthorityCommander
             handler.ClientCertificateOptions = ClientCertificateOption.Manual
             handler.ClientCertificates.Add(cert)
 
-            Dim uri = "https://api.sandbox.suf.purs.gov.rs/"
+            Dim uri = ApiAddress
             ServicePointManager.SecurityProtocol = 3072
             ServicePointManager.Expect100Continue = True
             ServicePointManager.DefaultConnectionLimit = 9999
@@ -285,7 +290,7 @@ Public Class TaxAuthorityCommander
                         If response.Content IsNot Nothing Then
                             Dim responseString As String = response.Content.ReadAsStringAsync().Result
                             If responseString <> "" Then
-
+                                resp = responseString
                             End If
                         End If
                     End If
@@ -312,7 +317,7 @@ Public Class TaxAuthorityCommander
             handler.ClientCertificateOptions = ClientCertificateOption.Manual
             handler.ClientCertificates.Add(cert)
 
-            Dim uri = "https://api.sandbox.suf.purs.gov.rs/"
+            Dim uri = ApiAddress
             ServicePointManager.SecurityProtocol = 3072
             ServicePointManager.Expect100Continue = True
             ServicePointManager.DefaultConnectionLimit = 9999
