@@ -4,13 +4,18 @@ Imports Newtonsoft.Json
 Public Class HttpClientEx
 
     ''' <summary>
+    ''' Base address of the update server, ending with a slash.
+    ''' </summary>
+    Public Shared Property UpdaterAddress As String = "https://test.example/updater/"
+
+    ''' <summary>
     ''' Posts the model as JSON and returns the reply body without quotes. A timeout or any other
     ''' failure returns an empty string, the same as an empty reply.
     ''' </summary>
     Public Function GetUpdate(mdl As LicenceRequestModel) As String
         Dim response As String = ""
         Using requestHandler As New WebRequestHandler()
-            Dim baseAddressServer As String = "https://test.example/updater/"
+            Dim baseAddressServer As String = UpdaterAddress
             ' These ServicePointManager settings are process-wide and apply to every later
             ' connection, not only this client.
             System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
