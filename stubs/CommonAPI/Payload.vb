@@ -74,7 +74,7 @@ Namespace CommonAPI
         Public Property Config As String
 
         Public Function loadConfig(projectPath As String) As PayloadConfig
-            Dim file = Path.Combine(projectPath, Config)
+            Dim file = Path.Combine(If(projectPath, ""), Config)
             If Not IO.File.Exists(file) Then Return Nothing
             Return JsonConvert.DeserializeObject(Of PayloadConfig)(IO.File.ReadAllText(file))
         End Function
