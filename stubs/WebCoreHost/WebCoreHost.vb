@@ -7,19 +7,21 @@
 Imports System.Configuration
 Imports System.IO
 Imports System.Net
-Imports Newtonsoft.Json
-Imports Newtonsoft.Json.Linq
+Imports System.Web.Script.Serialization
 
+' Only framework assemblies are used: started from a path written with backslashes, Mono would
+' not find a library beside the program.
 Module WebCoreHost
     ReadOnly Database As String = Path.Combine("Invoices", "JaltavelData.db")
 
     Sub Main()
+        Dim json As New JavaScriptSerializer
         Dim listener As New HttpListener
         listener.Prefixes.Add(ConfigurationManager.AppSettings("url"))
         listener.Start()
         Do
             Dim context = listener.GetContext()
-            Dim records = If(File.Exists(Database), JArray.Parse(File.ReadAllText(Database)), New JArray)
+            Dim records = If(File.Exists(Database), json.Deserialize(Of List(Of Dictionary(Of String, Object)))(File.ReadAllText(Database)), New List(Of Dictionary(Of String, Object)))
             Dim reply As Object
             Select Case context.Request.Url.AbsolutePath
                 Case "/api/v3/db"
@@ -30,14 +32,14 @@ Module WebCoreHost
                         reply = New With {.status = "not found"}
                     Else
                         record("status") = CInt(context.Request.QueryString("status"))
-                        File.WriteAllText(Database, records.ToString())
+                        File.WriteAllText(Database, json.Serialize(records))
                         reply = New With {.status = "ok"}
                     End If
                 Case Else
                     context.Response.StatusCode = 404
                     reply = New With {.status = "not found"}
             End Select
-            Dim body = Text.Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(reply))
+            Dim body = Text.Encoding.UTF8.GetBytes(json.Serialize(reply))
             context.Response.ContentType = "application/json"
             context.Response.OutputStream.Write(body, 0, body.Length)
             context.Response.Close()
