@@ -67,6 +67,8 @@ Namespace CommonAPI
     Namespace FileSystem
         Public Class FileServices
             Public Sub deleteAllFilesAndSubfolders(folder As String)
+                ' Mono maps a path's backslashes only once it is rooted.
+                folder = Path.GetFullPath(folder)
                 If Not Directory.Exists(folder) Then Return
                 For Each f In Directory.GetFiles(folder)
                     IO.File.Delete(f)

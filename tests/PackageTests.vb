@@ -1,0 +1,178 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Net
+Imports CommonAPI
+Imports CommonAPI.Management
+Imports Newtonsoft.Json
+Imports WelroVo.Core
+Imports Xunit
+
+Public Class PackageTests
+    Private Shared ReadOnly Base As String = AppDomain.CurrentDomain.BaseDirectory
+    Private ReadOnly settings As Object = AppConfiguration.GetInstance()
+    Private ReadOnly cloud As String = NewFolder()
+
+    Public Sub New()
+        ' The program runs from its own folder, whose name ends with a separator as a program's
+        ' does (the test host's does not).
+        Environment.CurrentDirectory = Base
+        Dim setup As AppDomainSetup = GetType(AppDomain).GetProperty("SetupInformationNoCopy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(AppDomain.CurrentDomain)
+        setup.ApplicationBase = Base.TrimEnd("/"c) & "/"
+        settings.WebServicePath = NewFolder()
+        settings.WinServicePath = NewFolder()
+        settings.PIN = "1234"
+        settings.UID = "WLRV7Q2X"
+        GlobalConfiguration.AppState.serverURL = cloud
+        WebHelper.FoxHoundSourcePath = Path.Combine(Base, "WelroVoTray.exe")
+    End Sub
+
+    ''' <summary>
+    ''' A package in the cloud folder: data.json, the payload's PayloadConfig and a data folder
+    ''' holding one file for each application folder named.
+    ''' </summary>
+    Private Function Package(name As String, type As WebHelper.ProjectType, ParamArray dataFolders As String()) As CloudFile
+        Dim folder = NewFolder()
+        Dim payload = New WebHelper(type).JaltavelPayload
+        File.WriteAllText(Path.Combine(folder, "data.json"), payload.Serialize())
+        Dim config As New PayloadConfig
+        For Each key In {"PIN", "UID", "Manufacturer", "Model", "SerialNumber", "Port"}
+            config.Mappings.Add(New PayloadConfigMap With {.Key = key, .Value = "packaged"})
+        Next
+        File.WriteAllText(Path.Combine(folder, "WelroVo_Owin.config"), config.Serialize())
+        For Each dataFolder In dataFolders
+            Directory.CreateDirectory(Path.Combine(folder, "data", dataFolder))
+            File.WriteAllText(Path.Combine(folder, "data", dataFolder, "index.html"), dataFolder)
+        Next
+        ZipFile.CreateFromDirectory(folder, Path.Combine(cloud, name))
+        Return New CloudFile With {.Name = name}
+    End Function
+
+    <Fact>
+    Public Sub SyncDownloadsAndLoadsThePackage()
+        Dim project = Package("WebCoreHost.zip", WebHelper.ProjectType.DesktopInstallation, "WebCoreHost")
+        Dim logic As New DownloadLogic(1, Nothing)
+        Dim completed As New Threading.ManualResetEventSlim
+        AddHandler logic.DownloadComplete, Sub(status, file)
+                                               Assert.Same(project, file)
+                                               completed.Set()
+                                           End Sub
+        DownloadLogic.currentPayload = Nothing
+        logic.Sync(project)
+        Assert.True(completed.Wait(10000))
+        Assert.Equal("WebCoreHost", DownloadLogic.currentPayload.Name)
+        DownloadLogic.currentPayload = Nothing
+        Assert.Equal("WelroVo_Owin.config", logic.SyncLocal(project).Applications(0).Config)
+        Assert.Null(logic.ExtractAndLoad(Path.Combine(cloud, "missing.zip")))
+        File.WriteAllText(Path.Combine(cloud, "note.zip"), "not a package")
+        Assert.Null(logic.ExtractAndLoad(Path.Combine(cloud, "note.zip")))
+    End Sub
+
+    <Fact>
+    Public Sub InstallsTheSelfHostedApp()
+        Dim logic As New DownloadLogic(1, Nothing)
+        DownloadLogic.currentPayload = logic.ExtractAndLoad(Path.Combine(cloud, Package("self.zip", WebHelper.ProjectType.DesktopInstallation, "WebCoreHost").Name))
+        DownloadLogic.InstallSelfHostedApp()
+        Dim folder As String = settings.WebServicePath
+        Assert.Equal("WebCoreHost", File.ReadAllText(Path.Combine(folder, "index.html")))
+        For Each made In {"Audit", "Invoices", "Logs", "Commands"}
+            Assert.True(Directory.Exists(Path.Combine(folder, made)))
+        Next
+        Dim config = JsonConvert.DeserializeObject(Of PayloadConfig)(File.ReadAllText(Path.Combine(Base, "files", "extracted", "WelroVo_Owin.config")))
+        Assert.Equal("WebCoreHost.exe.config", config.FileName)
+        Assert.Equal({"1234", "WLRV7Q2X", "JALTAVEL", "WelroVo", "18-001-0001", "packaged"}, config.Mappings.Select(Function(m) m.Value))
+        ' The seed database is copied, an empty one replaced and a full one kept.
+        Dim database = Path.Combine(folder, "Invoices", "JaltavelData.db")
+        Dim seed = File.ReadAllText(Path.Combine(Base, "src", "JaltavelData.db"))
+        Assert.Equal(seed, File.ReadAllText(database))
+        File.WriteAllText(database, "")
+        DownloadLogic.CreateDatabase()
+        Assert.Equal(seed, File.ReadAllText(database))
+        File.WriteAllText(database, "[{""fileName"":""a.xml"",""status"":1}]")
+        DownloadLogic.CreateDatabase()
+        Assert.Contains("a.xml", File.ReadAllText(database))
+    End Sub
+
+    <Fact>
+    Public Sub InstallsTheWebSite()
+        Dim logic As New DownloadLogic(1, Nothing)
+        DownloadLogic.currentPayload = logic.ExtractAndLoad(Path.Combine(cloud, Package("web.zip", WebHelper.ProjectType.WebServiceInstallation, "WelroVo").Name))
+        logic.Install()
+        Assert.True(New WebManager().doesSiteExists("WelroVo"))
+        Dim folder As String = settings.WebServicePath
+        Assert.Equal("WelroVo", File.ReadAllText(Path.Combine(folder, "index.html")))
+        For Each made In {"Audit", "Invoices", "Logs"}
+            Assert.True(Directory.Exists(Path.Combine(folder, made)))
+        Next
+        DownloadLogic.currentPayload.Uninstall(False)
+    End Sub
+
+    <Fact>
+    Public Sub InstallsAndUninstallsTheWindowsService()
+        Dim logic As New DownloadLogic(1, Nothing)
+        DownloadLogic.currentPayload = logic.ExtractAndLoad(Path.Combine(cloud, Package("service.zip", WebHelper.ProjectType.WindowsServiceInstallation, "JALTAVEL WelroVo Tray").Name))
+        DownloadLogic.InstallWindowsService()
+        Assert.True(New WindowsManager().CheckIsInstalled("Northbridge WelroVo Tray"))
+        Assert.Equal("JALTAVEL WelroVo Tray", File.ReadAllText(Path.Combine(settings.WinServicePath, "index.html")))
+        Dim written = JsonConvert.DeserializeObject(Of JaltavelPayload)(File.ReadAllText(Path.Combine(Base, "files", "extracted", "data", "data.json")))
+        Assert.Equal(settings.WinServicePath, written.Services(0).Applications(0).PhysicalPath)
+        For Each made In {"Audit", "Invoices", "Logs"}
+            Assert.True(Directory.Exists(Path.Combine(settings.WinServicePath, made)))
+        Next
+        DownloadLogic.UninstallWindowsService()
+        Assert.False(New WindowsManager().CheckIsInstalled("Northbridge WelroVo Tray"))
+    End Sub
+End Class
+
+Public Class WebHelperTests
+    <Fact>
+    Public Sub BuildsThePayloadOfEachKind()
+        Dim settings = AppConfiguration.GetInstance()
+        settings.WebServicePath = "/srv/webcore"
+        settings.WinServicePath = "/srv/tray"
+        WebHelper.WelroVoOwinSourcePath = ""
+        WebHelper.FoxHoundSourcePath = "/build/tray/WelroVoTray.exe"
+        Dim desktop = New WebHelper(WebHelper.ProjectType.DesktopInstallation, True).JaltavelPayload
+        Assert.Equal("WebCoreHost", desktop.Name)
+        Assert.Equal("1.0.0.0", desktop.Version)
+        Assert.Equal({"WebCoreHost", "", "/srv/webcore", ""}, {desktop.Applications(0).Name, desktop.Applications(0).Executable, desktop.Applications(0).PhysicalPath, desktop.Applications(0).Source})
+        ' With the executable's versions, a file that has one gives it.
+        WebHelper.WelroVoOwinSourcePath = GetType(JsonConvert).Assembly.Location
+        desktop = New WebHelper(WebHelper.ProjectType.DesktopInstallation, True).JaltavelPayload
+        Assert.Equal(FileVersionInfo.GetVersionInfo(WebHelper.WelroVoOwinSourcePath).FileVersion, desktop.Applications(0).Version)
+        Assert.NotEqual("1.0.0.0", desktop.Version)
+        Assert.Equal(Path.GetDirectoryName(WebHelper.WelroVoOwinSourcePath), desktop.Applications(0).Source)
+        Dim service = New WebHelper(WebHelper.ProjectType.WindowsServiceInstallation).JaltavelPayload
+        Assert.Equal("Northbridge WelroVo Tray", service.Services(0).Applications(0).Name)
+        Assert.Equal({"/srv/tray", "/build/tray", "WelroVoTray.exe"}, {service.Services(0).Applications(0).PhysicalPath, service.Services(0).Applications(0).Source, service.Services(0).Applications(0).Executable})
+        Dim web = New WebHelper(WebHelper.ProjectType.WebServiceInstallation).JaltavelPayload
+        Assert.Equal("WelroVo", web.Sites(0).Applications(0).Name)
+        Assert.Equal("WelroVo.config", web.Sites(0).Applications(0).Config)
+        Assert.Empty(web.Applications)
+    End Sub
+
+    Public Class Invoice
+        Public Property fileName As String
+    End Class
+
+    <Fact>
+    Public Sub GetsTextAndJsonOverHttp()
+        Dim folder = NewFolder()
+        File.WriteAllText(Path.Combine(folder, "invoice.json"), "{""fileName"":""a.xml""}")
+        File.WriteAllText(Path.Combine(folder, "note.txt"), "plain text")
+        Dim server As New WelroVo.WebServer.Server
+        Dim port = FreePort()
+        server.start(IPAddress.Loopback, port, 4, folder, "files")
+        Dim host = "http://127.0.0.1:" & port
+        Dim helper As New WebHelper(WebHelper.ProjectType.WebServiceInstallation)
+        Assert.Equal("{""fileName"":""a.xml""}", helper.Send(host, "invoice.json", ""))
+        Assert.Null(helper.Send(host, "note.txt", ""))
+        Assert.Equal("a.xml", helper.Send(Of Invoice)(host, "invoice.json", "").fileName)
+        Assert.Null(helper.Send(Of Invoice)(host, "note.txt", ""))
+        Assert.Equal("plain text", helper.GetString(host, "note.txt", ""))
+        Assert.Equal("a.xml", helper.Get(Of Invoice)(host, "invoice.json", "").fileName)
+        Assert.Equal(0, helper.Get(Of Integer)(host, "note.txt", ""))
+        server.stop()
+        Assert.Null(helper.Send(host, "invoice.json", ""))
+        Assert.Null(helper.GetString(host, "invoice.json", ""))
+    End Sub
+End Class
