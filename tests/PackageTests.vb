@@ -28,9 +28,9 @@ Public Class PackageTests
 
     ''' <summary>
     ''' A package in the cloud folder: data.json, the payload's PayloadConfig and a data folder
-    ''' holding one file for each application folder named.
+    ''' holding an application folder with one file.
     ''' </summary>
-    Private Function Package(name As String, type As WebHelper.ProjectType, ParamArray dataFolders As String()) As CloudFile
+    Private Function Package(name As String, type As WebHelper.ProjectType, dataFolder As String) As CloudFile
         Dim folder = NewFolder()
         Dim payload = New WebHelper(type).JaltavelPayload
         File.WriteAllText(Path.Combine(folder, "data.json"), payload.Serialize())
@@ -39,13 +39,20 @@ Public Class PackageTests
             config.Mappings.Add(New PayloadConfigMap With {.Key = key, .Value = "packaged"})
         Next
         File.WriteAllText(Path.Combine(folder, "WelroVo_Owin.config"), config.Serialize())
-        For Each dataFolder In dataFolders
-            Directory.CreateDirectory(Path.Combine(folder, "data", dataFolder))
-            File.WriteAllText(Path.Combine(folder, "data", dataFolder, "index.html"), dataFolder)
-        Next
+        Directory.CreateDirectory(Path.Combine(folder, "data", dataFolder))
+        File.WriteAllText(Path.Combine(folder, "data", dataFolder, "index.html"), dataFolder)
         ZipFile.CreateFromDirectory(folder, Path.Combine(cloud, name))
         Return New CloudFile With {.Name = name}
     End Function
+
+    Private Function Load(name As String, type As WebHelper.ProjectType, dataFolder As String) As DownloadLogic
+        Load = New DownloadLogic(1, Nothing)
+        DownloadLogic.currentPayload = Load.ExtractAndLoad(Path.Combine(cloud, Package(name, type, dataFolder).Name))
+    End Function
+
+    Private Shared Sub AssertFolders(folder As String, ParamArray names As String())
+        Assert.All(names, Sub(name) Assert.True(Directory.Exists(Path.Combine(folder, name))))
+    End Sub
 
     <Fact>
     Public Sub SyncDownloadsAndLoadsThePackage()
@@ -69,14 +76,11 @@ Public Class PackageTests
 
     <Fact>
     Public Sub InstallsTheSelfHostedApp()
-        Dim logic As New DownloadLogic(1, Nothing)
-        DownloadLogic.currentPayload = logic.ExtractAndLoad(Path.Combine(cloud, Package("self.zip", WebHelper.ProjectType.DesktopInstallation, "WebCoreHost").Name))
+        Load("self.zip", WebHelper.ProjectType.DesktopInstallation, "WebCoreHost")
         DownloadLogic.InstallSelfHostedApp()
         Dim folder As String = settings.WebServicePath
         Assert.Equal("WebCoreHost", File.ReadAllText(Path.Combine(folder, "index.html")))
-        For Each made In {"Audit", "Invoices", "Logs", "Commands"}
-            Assert.True(Directory.Exists(Path.Combine(folder, made)))
-        Next
+        AssertFolders(folder, "Audit", "Invoices", "Logs", "Commands")
         Dim config = JsonConvert.DeserializeObject(Of PayloadConfig)(File.ReadAllText(Path.Combine(Base, "files", "extracted", "WelroVo_Owin.config")))
         Assert.Equal("WebCoreHost.exe.config", config.FileName)
         Assert.Equal({"1234", "WLRV7Q2X", "JALTAVEL", "WelroVo", "18-001-0001", "packaged"}, config.Mappings.Select(Function(m) m.Value))
@@ -94,30 +98,23 @@ Public Class PackageTests
 
     <Fact>
     Public Sub InstallsTheWebSite()
-        Dim logic As New DownloadLogic(1, Nothing)
-        DownloadLogic.currentPayload = logic.ExtractAndLoad(Path.Combine(cloud, Package("web.zip", WebHelper.ProjectType.WebServiceInstallation, "WelroVo").Name))
-        logic.Install()
+        Load("web.zip", WebHelper.ProjectType.WebServiceInstallation, "WelroVo").Install()
         Assert.True(New WebManager().doesSiteExists("WelroVo"))
         Dim folder As String = settings.WebServicePath
         Assert.Equal("WelroVo", File.ReadAllText(Path.Combine(folder, "index.html")))
-        For Each made In {"Audit", "Invoices", "Logs"}
-            Assert.True(Directory.Exists(Path.Combine(folder, made)))
-        Next
+        AssertFolders(folder, "Audit", "Invoices", "Logs")
         DownloadLogic.currentPayload.Uninstall(False)
     End Sub
 
     <Fact>
     Public Sub InstallsAndUninstallsTheWindowsService()
-        Dim logic As New DownloadLogic(1, Nothing)
-        DownloadLogic.currentPayload = logic.ExtractAndLoad(Path.Combine(cloud, Package("service.zip", WebHelper.ProjectType.WindowsServiceInstallation, "JALTAVEL WelroVo Tray").Name))
+        Load("service.zip", WebHelper.ProjectType.WindowsServiceInstallation, "JALTAVEL WelroVo Tray")
         DownloadLogic.InstallWindowsService()
         Assert.True(New WindowsManager().CheckIsInstalled("Northbridge WelroVo Tray"))
         Assert.Equal("JALTAVEL WelroVo Tray", File.ReadAllText(Path.Combine(settings.WinServicePath, "index.html")))
         Dim written = JsonConvert.DeserializeObject(Of JaltavelPayload)(File.ReadAllText(Path.Combine(Base, "files", "extracted", "data", "data.json")))
         Assert.Equal(settings.WinServicePath, written.Services(0).Applications(0).PhysicalPath)
-        For Each made In {"Audit", "Invoices", "Logs"}
-            Assert.True(Directory.Exists(Path.Combine(settings.WinServicePath, made)))
-        Next
+        AssertFolders(settings.WinServicePath, "Audit", "Invoices", "Logs")
         DownloadLogic.UninstallWindowsService()
         Assert.False(New WindowsManager().CheckIsInstalled("Northbridge WelroVo Tray"))
     End Sub

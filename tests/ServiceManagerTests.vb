@@ -69,7 +69,7 @@ Public Class ServiceManagerTests
         AddHandler manager.StatusChanged, Sub(s) statuses.Add(s)
         Assert.True(manager.Toggle())
         Assert.Equal("Starting,Running", Events())
-        Assert.True(manager.IsServiceRunning())
+        WaitFor(Function() manager.IsServiceRunning() AndAlso Not manager.IsAvailable())
         manager.Stop()
         Assert.Equal("Stopping", Events())
         WaitFor(Function() manager.IsAvailable())

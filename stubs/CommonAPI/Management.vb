@@ -26,9 +26,13 @@ Namespace CommonAPI.Management
             Return services.ContainsKey(name)
         End Function
 
+        ''' <summary>
+        ''' Returns once the service's program runs, as Windows does once the service starts.
+        ''' </summary>
         Public Sub StartService(name As String)
             Dim exe = ServiceExecutable(name)
             Process.Start(New ProcessStartInfo(exe) With {.UseShellExecute = False, .WorkingDirectory = Path.GetDirectoryName(exe)})
+            Threading.SpinWait.SpinUntil(Function() IsProcessRunning(Path.GetFileName(exe), Path.GetDirectoryName(exe)), 5000)
         End Sub
 
         Public Sub StopService(name As String)

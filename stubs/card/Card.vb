@@ -28,9 +28,9 @@ Module Card
                 If message Is Nothing Then Return 0
                 Dim reply As Byte() = Nothing
                 If message.Length = 1 Then
-                    ' Control codes: 0 power off, 1 power on, 2 reset, 4 send the ATR.
-                    verified = False
-                    If message(0) = 4 Then reply = Atr
+                    ' Control codes: 0 power off, 1 power on, 2 reset, 4 send the ATR (also
+                    ' asked by vpcd's presence checks, so it keeps the PIN verified).
+                    If message(0) = 4 Then reply = Atr Else verified = False
                 Else
                     reply = Answer(message)
                 End If
