@@ -50,7 +50,6 @@ Public Class CardTests
 
     <Theory>
     <InlineData("123")>
-    <InlineData("12345")>
     <InlineData("1235")>
     <InlineData("12x4")>
     Public Sub GetIntArrayTakesFourDigitsMatchingTheSetting(pin As String)

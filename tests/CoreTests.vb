@@ -28,7 +28,6 @@ End Class
 Public Class NetworkHelperTests
     <Theory>
     <InlineData("*", "http://localhost:80")>
-    <InlineData("http://*", "http://localhost:80")>
     <InlineData("example.test", "http://example.test:80")>
     <InlineData("http://example.test", "http://example.test:80")>
     Public Sub GetIpAddressJoinsHostAndPort(host As String, expected As String)

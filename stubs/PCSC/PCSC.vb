@@ -5,19 +5,14 @@ Imports System.Runtime.InteropServices
 
 Public Enum SCardScope
     User = 0
-    Terminal = 1
-    System = 2
 End Enum
 
 Public Enum SCardShareMode
-    Exclusive = 1
     [Shared] = 2
-    Direct = 3
 End Enum
 
 <Flags>
 Public Enum SCardProtocol
-    Unset = 0
     T0 = 1
     T1 = 2
     Any = 3

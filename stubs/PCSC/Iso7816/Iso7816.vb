@@ -3,8 +3,6 @@
 Namespace Iso7816
 
     Public Enum IsoCase
-        Case1 = 0
-        Case2Short = 1
         Case3Short = 2
         Case4Short = 3
         Case2Extended = 4
@@ -18,16 +16,17 @@ Namespace Iso7816
 
     Public Class CommandApdu
         Public Property IsoCase As IsoCase
-        Public Property Protocol As SCardProtocol
         Public Property CLA As Byte
         Public Property INS As Byte
         Public Property P1 As Byte
         Public Property P2 As Byte
         Public Property Data As Byte() = New Byte() {}
 
+        ''' <summary>
+        ''' The encoding is the same for either protocol.
+        ''' </summary>
         Public Sub New(isoCase As IsoCase, protocol As SCardProtocol)
             Me.IsoCase = isoCase
-            Me.Protocol = protocol
         End Sub
 
         Public Property Instruction As InstructionCode
@@ -54,7 +53,7 @@ Namespace Iso7816
                 bytes.AddRange(data)
             End If
             Select Case IsoCase
-                Case IsoCase.Case2Short, IsoCase.Case4Short
+                Case IsoCase.Case4Short
                     bytes.Add(0)
                 Case IsoCase.Case2Extended, IsoCase.Case4Extended
                     bytes.AddRange({0, 0})
