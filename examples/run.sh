@@ -7,7 +7,7 @@ dotnet build WelroVo.sln -nologo -v q >/dev/null
 export MONO_IOMAP=all
 state=$(mktemp -d); started=()
 trap 'kill "${started[@]}" 2>/dev/null || true; rm -rf "$state"' EXIT
-if ! pgrep -x pcscd >/dev/null; then pcscd -f >/dev/null 2>&1 & started+=($!); fi
+if ! pgrep -x pcscd >/dev/null; then pcscd -f >/dev/null 2>&1 & started+=($!); sleep 1; fi
 bash stubs/card/make-card.sh "$state"
 cp examples/commands.json "$state"
 mono stubs/card/bin/Debug/net48/TaxCoreCard.exe 1234 "$state/certificate.der" "$state/taxcore.key" & started+=($!)
