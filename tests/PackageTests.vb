@@ -59,13 +59,15 @@ Public Class PackageTests
         Dim project = Package("WebCoreHost.zip", WebHelper.ProjectType.DesktopInstallation, "WebCoreHost")
         Dim logic As New DownloadLogic(1, Nothing)
         Dim completed As New Threading.ManualResetEventSlim
+        Dim reported As CloudFile = Nothing
         AddHandler logic.DownloadComplete, Sub(status, file)
-                                               Assert.Same(project, file)
+                                               reported = file
                                                completed.Set()
                                            End Sub
         DownloadLogic.currentPayload = Nothing
         logic.Sync(project)
         Assert.True(completed.Wait(10000))
+        Assert.Same(project, reported)
         Assert.Equal("WebCoreHost", DownloadLogic.currentPayload.Name)
         DownloadLogic.currentPayload = Nothing
         Assert.Equal("WelroVo_Owin.config", logic.SyncLocal(project).Applications(0).Config)
