@@ -32,24 +32,22 @@ Namespace CommonAPI.Management
         Public Sub StartService(name As String)
             Dim exe = ServiceExecutable(name)
             Process.Start(New ProcessStartInfo(exe) With {.UseShellExecute = False, .WorkingDirectory = Path.GetDirectoryName(exe)})
-            Threading.SpinWait.SpinUntil(Function() IsProcessRunning(Path.GetFileName(exe), Path.GetDirectoryName(exe)), 5000)
+            Threading.SpinWait.SpinUntil(Function() FindProcesses(exe).Count > 0, 5000)
         End Sub
 
         Public Sub StopService(name As String)
-            Dim exe = ServiceExecutable(name)
-            KillProcess(Path.GetFileName(exe), Path.GetDirectoryName(exe))
+            Kill(FindProcesses(ServiceExecutable(name)))
         End Sub
 
         ''' <summary>
         ''' Windows hands the command to the service; here it only reaches a service that runs.
         ''' </summary>
         Public Function SendCustomCommand(name As String, command As Integer) As Boolean
-            Dim exe = ServiceExecutable(name)
-            Return IsProcessRunning(Path.GetFileName(exe), Path.GetDirectoryName(exe))
+            Return FindProcesses(ServiceExecutable(name)).Count > 0
         End Function
 
-        Private Shared Function FindProcesses(executable As String, folder As String) As List(Of Process)
-            Dim wanted = Path.GetFullPath(Path.Combine(folder, executable))
+        Private Shared Function FindProcesses(executablePath As String) As List(Of Process)
+            Dim wanted = Path.GetFullPath(executablePath)
             Dim found As New List(Of Process)
             For Each p In Process.GetProcesses()
                 Try
@@ -62,11 +60,14 @@ Namespace CommonAPI.Management
         End Function
 
         Public Function IsProcessRunning(executable As String, folder As String) As Boolean
-            Return FindProcesses(executable, folder).Count > 0
+            Return FindProcesses(Path.Combine(folder, executable)).Count > 0
         End Function
 
         Public Function KillProcess(executable As String, folder As String) As Boolean
-            Dim found = FindProcesses(executable, folder)
+            Return Kill(FindProcesses(Path.Combine(folder, executable)))
+        End Function
+
+        Private Shared Function Kill(found As List(Of Process)) As Boolean
             For Each p In found
                 p.Kill()
                 p.WaitForExit()
