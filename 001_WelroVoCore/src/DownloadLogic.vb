@@ -47,10 +47,10 @@ Public Class DownloadLogic
                                                     End If
                                                 End If
                                             End Sub
-        cm.SyncProjectEx(project)
         AddHandler cm.OnDownloadProgress, Sub(totalFileSize As Long?, totalBytesDownloaded As Long, progressPercentage As Double?)
                                               RaiseEvent DownloadProgress(totalFileSize, totalBytesDownloaded, progressPercentage)
                                           End Sub
+        cm.SyncProjectEx(project)
     End Sub
 
     Public Function SyncLocal(project As CloudFile) As JaltavelPayload
