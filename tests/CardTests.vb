@@ -48,6 +48,37 @@ Public Class CardTests
         Assert.False(fixture.IsAvailable(Card.PIN))
     End Sub
 
+    <Fact>
+    Public Sub EachCallReleasesTheCardAndItsContext()
+        Dim fixture As New ESDCFixture
+        Dim reader As New DataReaderFixture
+        fixture.ExportCertificate(Card.PIN)
+        Dim before = OpenHandles()
+        For i = 1 To 2
+            fixture.IsAvailable(Card.PIN)
+            fixture.IsPINCorrect(Card.PIN)
+            fixture.ExportCertificate(Card.PIN)
+            fixture.ExportTaxCorePublicKey(Card.PIN)
+            reader.IsAvailable(1234)
+            reader.ExportCertificate()
+            reader.ExportTaxCorePublicKey(1234)
+        Next
+        Assert.InRange(OpenHandles() - before, -100, 3)
+    End Sub
+
+    <Fact>
+    Public Sub TheCardIsFoundBehindAnEmptyReader()
+        card.Remove()
+        Try
+            card.Insert("35964")
+            Assert.Equal(Card.Certificate, New ESDCFixture().ExportCertificate(Card.PIN))
+            Assert.Equal(Card.Certificate, New DataReaderFixture().ExportCertificate())
+        Finally
+            card.Remove()
+            card.Insert()
+        End Try
+    End Sub
+
     <Theory>
     <InlineData("123")>
     <InlineData("1235")>
@@ -99,6 +130,7 @@ Public Class CardTests
     Public Sub WithoutTheCardNothingAnswers()
         card.Remove()
         Try
+            Dim before = OpenHandles()
             Dim manager As New SmartCardManager(False) With {.isAuthenticated = True}
             manager.CheckSmartCard()
             Assert.Equal(ServiceStatus.Stopped, manager.Status)
@@ -108,6 +140,7 @@ Public Class CardTests
             Assert.False(reader.IsAvailable(1234))
             Assert.Null(reader.ExportCertificate())
             Assert.ThrowsAny(Of Exception)(Function() reader.ExportTaxCorePublicKey(1234))
+            Assert.InRange(OpenHandles() - before, -100, 2)
         Finally
             card.Insert()
         End Try
@@ -140,7 +173,7 @@ Public Class CardTests
         Assert.Equal(Card.TaxCoreKey, reader.ExportTaxCorePublicKey(1234))
         Assert.False(reader.IsAvailable(4321))
         Assert.Null(reader.ExportTaxCorePublicKey(4321))
-        ' 0123 arrives as 123: three digits.
-        Assert.ThrowsAny(Of Exception)(Function() reader.GetIntArray(123))
+        ' The PIN 0123 arrives as 123.
+        Assert.Equal(New Byte() {0, 1, 2, 3}, reader.GetIntArray(123))
     End Sub
 End Class

@@ -39,6 +39,10 @@ Public Module Stubs
         NewFolder = Path.Combine(Path.GetTempPath(), "welrovo-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(NewFolder)
     End Function
+
+    Public Function OpenHandles() As Integer
+        Return Directory.GetFiles("/proc/self/fd").Length
+    End Function
 End Module
 
 ''' <summary>
@@ -68,8 +72,11 @@ Public Class Card
         End Get
     End Property
 
-    Public Sub Insert()
-        process = StartStub("card", "TaxCoreCard.exe", PIN, Path.Combine(Folder, "certificate.der"), Path.Combine(Folder, "taxcore.key"))
+    ''' <summary>
+    ''' Into the first virtual reader (vpcd's port 35963), or the second (35964).
+    ''' </summary>
+    Public Sub Insert(Optional port As String = "35963")
+        process = StartStub("card", "TaxCoreCard.exe", PIN, Path.Combine(Folder, "certificate.der"), Path.Combine(Folder, "taxcore.key"), port)
         WaitFor(Function() New ESDCFixture().ExportCertificate(PIN) IsNot Nothing)
     End Sub
 

@@ -31,14 +31,15 @@ Public Class ESDCFixture
         End If
         Try
             Dim iSSecureElement As Boolean = False
-            Dim isoReader = GetReader(iSSecureElement)
-            ' GetIntArray throws when the PIN is not four hex digits or differs from the
-            ' configured PIN, so that case also lands in the catch.
-            Dim verifyPINResponse = isoReader.Transmit(PINVerify(isoReader, PIN))
+            Using isoReader = GetReader(iSSecureElement)
+                ' GetIntArray throws when the PIN is not four hex digits or differs from the
+                ' configured PIN, so that case also lands in the catch.
+                Dim verifyPINResponse = isoReader.Transmit(PINVerify(isoReader, PIN))
 
-            If Not ValidateAPDUResponse(verifyPINResponse.SW1, verifyPINResponse.SW2, verifyPINResponse.StatusWord) Then
-                Throw New Exception("Invalid PIN entered")
-            End If
+                If Not ValidateAPDUResponse(verifyPINResponse.SW1, verifyPINResponse.SW2, verifyPINResponse.StatusWord) Then
+                    Throw New Exception("Invalid PIN entered")
+                End If
+            End Using
 
 
         Catch ex As Exception
@@ -52,44 +53,46 @@ Public Class ESDCFixture
 
     Public Function ExportTaxCorePublicKey(PIN As String) As Byte() Implements ISDCFixture.ExportTaxCorePublicKey
         Dim iSSecureElement As Boolean = False
-        Dim isoReader = GetReader(iSSecureElement)
-        Dim verifyPINResponse = isoReader.Transmit(PINVerify(isoReader, PIN))
-        ' A failed verification returns Nothing before the key export is sent. Exceptions from the
-        ' reader propagate here, unlike in ExportCertificate.
-        If Not ValidateAPDUResponse(verifyPINResponse.SW1, verifyPINResponse.SW2, verifyPINResponse.StatusWord) Then
+        Using isoReader = GetReader(iSSecureElement)
+            Dim verifyPINResponse = isoReader.Transmit(PINVerify(isoReader, PIN))
+            ' A failed verification returns Nothing before the key export is sent. Exceptions from the
+            ' reader propagate here, unlike in ExportCertificate.
+            If Not ValidateAPDUResponse(verifyPINResponse.SW1, verifyPINResponse.SW2, verifyPINResponse.StatusWord) Then
 
-            Return Nothing
-        End If
+                Return Nothing
+            End If
 
-        'Get Public Key
-        verifyPINResponse = isoReader.Transmit(ExportTaxCorePublicKey(isoReader, AppConfiguration.GetInstance().PIN))
-        If Not ValidateAPDUResponse(verifyPINResponse.SW1, verifyPINResponse.SW2, verifyPINResponse.StatusWord) Then
+            'Get Public Key
+            verifyPINResponse = isoReader.Transmit(ExportTaxCorePublicKey(isoReader, AppConfiguration.GetInstance().PIN))
+            If Not ValidateAPDUResponse(verifyPINResponse.SW1, verifyPINResponse.SW2, verifyPINResponse.StatusWord) Then
 
-            Return Nothing
-        End If
+                Return Nothing
+            End If
 
-        Dim keyArray = verifyPINResponse.GetData()
+            Dim keyArray = verifyPINResponse.GetData()
 
 
-        Return keyArray
+            Return keyArray
+        End Using
     End Function
 
 
     Public Function ExportCertificate(PIN As String) As Byte() Implements ISDCFixture.ExportCertificate
         Try
             Dim iSSecureElement As Boolean = False
-            Dim isoReader = GetReader(iSSecureElement)
-            ' No PIN is verified before the certificate export, and any exception, including card
-            ' removal, returns Nothing.
-            Dim exportCertResponse = isoReader.Transmit(ExportCertificate(isoReader, Encoding.UTF8.GetBytes(CStr(0))))
+            Using isoReader = GetReader(iSSecureElement)
+                ' No PIN is verified before the certificate export, and any exception, including card
+                ' removal, returns Nothing.
+                Dim exportCertResponse = isoReader.Transmit(ExportCertificate(isoReader, Encoding.UTF8.GetBytes(CStr(0))))
 
-            If Not ValidateAPDUResponse(exportCertResponse.SW1, exportCertResponse.SW2, exportCertResponse.StatusWord) Then
+                If Not ValidateAPDUResponse(exportCertResponse.SW1, exportCertResponse.SW2, exportCertResponse.StatusWord) Then
 
-                Return Nothing
-            End If
-            Dim certArray = exportCertResponse.GetData()
+                    Return Nothing
+                End If
+                Dim certArray = exportCertResponse.GetData()
 
-            Return certArray
+                Return certArray
+            End Using
         Catch ex As Exception
             Return Nothing
         End Try
@@ -131,11 +134,13 @@ Public Class ESDCFixture
             If CustomIsoReaderResolver IsNot Nothing Then
                 Return CustomIsoReaderResolver.Invoke(hContext)
             Else
+                ' The shared reader has a context of its own, so this one is released.
+                hContext.Dispose()
                 Return customIsoReader
             End If
         Else
-            ' False keeps the context open when the reader is disposed.
-            Return New IsoReader(CType(hContext, ISCardContext), False)
+            ' True releases the context when the reader is disposed.
+            Return New IsoReader(CType(hContext, ISCardContext), True)
         End If
     End Function
 
@@ -145,14 +150,17 @@ Public Class ESDCFixture
         context.Establish(SCardScope.User)
         Dim readerNames = context.GetReaders()
         Dim isoReader = CreateReaderInstance(context)
-        ' Any failure while connecting or selecting is rethrown as a card-removed error, and the
-        ' original exception is not kept.
+        ' Any failure while selecting, or no reader answering, is rethrown as a card-removed
+        ' error after the context is released, and the original exception is not kept.
         Try
-            ' The same reader is reconnected to each name in turn. With no match it stays on the
-            ' last reader and iSSecureElement stays False. With no readers it is returned
-            ' unconnected.
+            ' The same reader is reconnected to each name in turn, passing over a reader that
+            ' holds no card.
             For Each readerName As String In readerNames
-                isoReader.Connect(readerName, SCardShareMode.Shared, SCardProtocol.Any)
+                Try
+                    isoReader.Connect(readerName, SCardShareMode.Shared, SCardProtocol.Any)
+                Catch ex As Exception
+                    Continue For
+                End Try
 
                 Dim selectAppBytes = GetSelectAppBytes(isoReader)
 
@@ -165,7 +173,9 @@ Public Class ESDCFixture
                     Exit For
                 End If
             Next
+            If Not iSSecureElement Then Throw New Exception("Card has been removed")
         Catch ex As Exception
+            context.Dispose()
             Debug.WriteLine("Card has been removed")
             Throw New Exception("Card has been removed")
         End Try
@@ -234,7 +244,7 @@ Public Class ESDCFixture
         Return getTimeOfCounteringAp
     End Function
     Function ExportTaxCorePublicKey(reader As IIsoReader, PIN As String) As CommandApdu
-        Dim getTimeOfCounteringAp = New CommandApdu(IsoCase.Case3Short, reader.ActiveProtocol) With {
+        Dim getTimeOfCounteringAp = New CommandApdu(IsoCase.Case2Extended, reader.ActiveProtocol) With {
             .CLA = &H88,
             .INS = &H7,
             .P1 = &H4,
@@ -332,9 +342,10 @@ Public Class ESDCFixture
     Function IsPINCorrect(PIN As String) As Boolean Implements ISDCFixture.IsPINCorrect
         Try
             Dim iSSecureElement As Boolean = False
-            Dim isoReader = GetReader(iSSecureElement)
-            Dim verifyPINResponse = isoReader.Transmit(PINVerify(isoReader, PIN))
-            Return ValidateAPDUResponse(verifyPINResponse.SW1, verifyPINResponse.SW2, verifyPINResponse.StatusWord)
+            Using isoReader = GetReader(iSSecureElement)
+                Dim verifyPINResponse = isoReader.Transmit(PINVerify(isoReader, PIN))
+                Return ValidateAPDUResponse(verifyPINResponse.SW1, verifyPINResponse.SW2, verifyPINResponse.StatusWord)
+            End Using
         Catch ex As Exception
             Return False
         End Try

@@ -18,13 +18,14 @@ Public Class ESDCFixture
 
         Try
             Dim isSecureElementAvi As Boolean = False
-            Dim _isoReader As IsoReader = GetReader(isSecureElementAvi)
+            Using _isoReader As IsoReader = GetReader(isSecureElementAvi)
 
-            Dim response As Response = _isoReader.Transmit(PINVerify(_isoReader, PIN))
-            If Not ValidateAPDUResponse(response.SW1, response.SW2,
-                   response.StatusWord) Then
-                Return False
-            End If
+                Dim response As Response = _isoReader.Transmit(PINVerify(_isoReader, PIN))
+                If Not ValidateAPDUResponse(response.SW1, response.SW2,
+                       response.StatusWord) Then
+                    Return False
+                End If
+            End Using
         Catch ex As Exception
             Return False
         End Try
@@ -38,36 +39,38 @@ Public Class ESDCFixture
     Public Function ExportTaxCorePublicKey(PIN As Integer) As Byte()
 
         Dim isSecureElementAvi As Boolean = False
-        Dim _isoReader As IsoReader = GetReader(isSecureElementAvi)
+        Using _isoReader As IsoReader = GetReader(isSecureElementAvi)
 
-        Dim response As Response = _isoReader.Transmit(PINVerify(_isoReader, PIN))
-        If Not ValidateAPDUResponse(response.SW1, response.SW2,
-                   response.StatusWord) Then
-            Return Nothing
-        End If
+            Dim response As Response = _isoReader.Transmit(PINVerify(_isoReader, PIN))
+            If Not ValidateAPDUResponse(response.SW1, response.SW2,
+                       response.StatusWord) Then
+                Return Nothing
+            End If
 
-        response = _isoReader.Transmit(
-                ExportTaxCorePublicKey(_isoReader, PIN))
-        If Not ValidateAPDUResponse(response.SW1, response.SW2,
-                   response.StatusWord) Then
-            Return Nothing
-        End If
-        Dim taxCorePublicKey As Byte() = response.GetData
-        Return taxCorePublicKey
+            response = _isoReader.Transmit(
+                    ExportTaxCorePublicKey(_isoReader, PIN))
+            If Not ValidateAPDUResponse(response.SW1, response.SW2,
+                       response.StatusWord) Then
+                Return Nothing
+            End If
+            Dim taxCorePublicKey As Byte() = response.GetData
+            Return taxCorePublicKey
+        End Using
     End Function
     Public Function ExportCertificate() As Byte()
         Try
             Dim isSecureElementAvi As Boolean = False
-            Dim _isoReader As IsoReader = GetReader(isSecureElementAvi)
+            Using _isoReader As IsoReader = GetReader(isSecureElementAvi)
 
-            ' The certificate export is sent without a PIN verify first.
-            Dim response As Response = _isoReader.Transmit(ExportCertificate(_isoReader, Encoding.UTF8.GetBytes(CStr(0))))
-            If Not ValidateAPDUResponse(response.SW1, response.SW2,
-                   response.StatusWord) Then
-                Return Nothing
-            End If
-            Dim certdata As Byte() = response.GetData
-            Return certdata
+                ' The certificate export is sent without a PIN verify first.
+                Dim response As Response = _isoReader.Transmit(ExportCertificate(_isoReader, Encoding.UTF8.GetBytes(CStr(0))))
+                If Not ValidateAPDUResponse(response.SW1, response.SW2,
+                       response.StatusWord) Then
+                    Return Nothing
+                End If
+                Dim certdata As Byte() = response.GetData
+                Return certdata
+            End Using
         Catch ex As Exception
             Return Nothing
         End Try
@@ -103,26 +106,32 @@ Public Class ESDCFixture
     End Function
 
     ''' <summary>
-    ''' Tries each reader in order and stops at the first one that answers the select with SW1 0x90.
-    ''' If none does, the flag stays False and the reader is still returned. Callers here ignore the
-    ''' flag. One exception anywhere in the loop ends the whole search.
+    ''' Tries each reader in order, passing over one that holds no card, and stops at the first one
+    ''' that answers the select with SW1 0x90. If none does, or a select fails, the context is
+    ''' released and a card-removed error is thrown. The returned reader releases it when disposed.
     ''' </summary>
     Private Function GetReader(ByRef iSSecureElement As Boolean) As IsoReader
         Dim context = New SCardContext()
         context.Establish(SCardScope.User)
 
         Dim readerNames As String() = context.GetReaders()
-        Dim isoReader As IsoReader = New IsoReader(context, False)
+        Dim isoReader As IsoReader = New IsoReader(context, True)
         Try
             For Each reader In readerNames
-                isoReader.Connect(reader, SCardShareMode.[Shared], SCardProtocol.Any)
+                Try
+                    isoReader.Connect(reader, SCardShareMode.[Shared], SCardProtocol.Any)
+                Catch ex As Exception
+                    Continue For
+                End Try
                 Dim response As Response = isoReader.Transmit(GetSelectAppBytes(isoReader))
                 If response.SW1 = 144 Then
                     iSSecureElement = True
                     Exit For
                 End If
             Next
+            If Not iSSecureElement Then Throw New Exception("Card has been removed")
         Catch ex As Exception
+            context.Dispose()
             Debug.WriteLine("Card has been removed")
             Throw New Exception("Card has been removed")
         End Try
@@ -189,7 +198,8 @@ Public Class ESDCFixture
     End Function
 
     Public Function ExportTaxCorePublicKey(ByVal reader As Iso7816.IsoReader, ByVal PIN As Integer) As CommandApdu
-        Dim cmd As CommandApdu = New CommandApdu(IsoCase.Case3Short, reader.ActiveProtocol)
+        ' Case 2: sends no data and expects the key back.
+        Dim cmd As CommandApdu = New CommandApdu(IsoCase.Case2Extended, reader.ActiveProtocol)
 
         cmd.CLA = &H88
         cmd.INS = &H7
@@ -261,12 +271,12 @@ Public Class ESDCFixture
 
     ''' <summary>
     ''' Each decimal digit becomes one byte holding its value, so 1234 gives {1,2,3,4}. The PIN must
-    ''' have exactly four digits. A PIN with a leading zero, such as 0123, arrives as 123, gives
-    ''' three bytes and throws.
+    ''' have at most four digits. A PIN with a leading zero, such as 0123, arrives as 123 and is
+    ''' padded back to four digits.
     ''' </summary>
     Public Function GetIntArray(ByVal num As Integer) As Byte()
         Dim listOfInts As List(Of Byte) = New List(Of Byte)()
-        For Each digit As Char In num.ToString()
+        For Each digit As Char In num.ToString("D4")
             listOfInts.Add(CByte(Convert.ToInt32("0x" & digit, 16)))
         Next
 

@@ -33,6 +33,10 @@ Friend Module NativeMethods
     End Function
     <DllImport(Lib_)> Function SCardConnect(context As IntPtr, reader As String, shareMode As IntPtr, protocols As IntPtr, ByRef card As IntPtr, ByRef activeProtocol As IntPtr) As IntPtr
     End Function
+    <DllImport(Lib_)> Function SCardReleaseContext(context As IntPtr) As IntPtr
+    End Function
+    <DllImport(Lib_)> Function SCardDisconnect(card As IntPtr, disposition As IntPtr) As IntPtr
+    End Function
     <DllImport(Lib_)> Function SCardTransmit(card As IntPtr, sendPci As IntPtr(), send As Byte(), sendLength As IntPtr, recvPci As IntPtr, recv As Byte(), ByRef recvLength As IntPtr) As IntPtr
     End Function
 
@@ -42,6 +46,7 @@ Friend Module NativeMethods
 End Module
 
 Public Interface ISCardContext
+    Inherits IDisposable
     ReadOnly Property Handle As IntPtr
     Sub Establish(scope As SCardScope)
     Function GetReaders() As String()
@@ -70,4 +75,13 @@ Public Class SCardContext
         Check("SCardListReaders", SCardListReaders(Handle, Nothing, buffer, length))
         Return Text.Encoding.ASCII.GetString(buffer).Split(New Char() {ChrW(0)}, StringSplitOptions.RemoveEmptyEntries)
     End Function
+
+    ''' <summary>
+    ''' Releases the context; pcscd then disconnects the cards connected through it.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Handle = IntPtr.Zero Then Return
+        SCardReleaseContext(Handle)
+        _Handle = IntPtr.Zero
+    End Sub
 End Class

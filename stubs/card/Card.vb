@@ -56,9 +56,20 @@ Module Card
             Case &H4
                 Return certificate.Concat(Ok).ToArray()
             Case &H7
+                ' The key comes back only to a command that expects data (Le).
+                If Not HasLe(apdu) Then Return {&H67, &H0}
                 Return If(verified, taxCoreKey.Concat(Ok).ToArray(), {&H69, &H82})
         End Select
         Return {&H6D, &H0}
+    End Function
+
+    ''' <summary>
+    ''' Whether a short or extended command APDU ends with Le, after its data if it has any.
+    ''' </summary>
+    Function HasLe(apdu As Byte()) As Boolean
+        If apdu.Length <= 5 Then Return apdu.Length = 5
+        If apdu(4) <> 0 Then Return apdu.Length > 5 + apdu(4)
+        Return apdu.Length = 7 OrElse apdu.Length > 7 + apdu(5) * 256 + apdu(6)
     End Function
 
     ''' <summary>

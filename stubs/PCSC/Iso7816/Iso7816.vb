@@ -85,6 +85,7 @@ Namespace Iso7816
     End Class
 
     Public Interface IIsoReader
+        Inherits IDisposable
         ReadOnly Property ActiveProtocol As SCardProtocol
         Sub Connect(readerName As String, mode As SCardShareMode, protocol As SCardProtocol)
         Function Transmit(command As CommandApdu) As Response
@@ -94,13 +95,12 @@ Namespace Iso7816
         Implements IIsoReader
 
         Private ReadOnly _context As ISCardContext
+        Private ReadOnly _releaseContext As Boolean
         Private _card As IntPtr
 
-        ''' <summary>
-        ''' releaseContextOnDispose is kept for the callers' form; this reader is never disposed.
-        ''' </summary>
         Public Sub New(context As ISCardContext, releaseContextOnDispose As Boolean)
             _context = context
+            _releaseContext = releaseContextOnDispose
         End Sub
 
         Public ReadOnly Property ActiveProtocol As SCardProtocol Implements IIsoReader.ActiveProtocol
@@ -120,6 +120,15 @@ Namespace Iso7816
             Check("SCardTransmit", SCardTransmit(_card, pci, send, New IntPtr(send.Length), IntPtr.Zero, received, length))
             Return New Response(received.Take(length.ToInt32()).ToArray())
         End Function
+
+        ''' <summary>
+        ''' Leaves the card as it is and disconnects from it; a later Connect connects again.
+        ''' </summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If _card <> IntPtr.Zero Then SCardDisconnect(_card, IntPtr.Zero)
+            _card = IntPtr.Zero
+            If _releaseContext Then _context.Dispose()
+        End Sub
     End Class
 
 End Namespace
