@@ -60,8 +60,9 @@ Public Class OwinManager : Implements IServiceManager
             End If
         Catch ex As Exception
 
+        Finally
+            wc.Dispose()
         End Try
-        wc.Dispose()
         Return New List(Of ExpandoObject)
     End Function
 
@@ -73,7 +74,7 @@ Public Class OwinManager : Implements IServiceManager
         Dim wc As New HttpClient
         wc.BaseAddress = New Uri(CStr(NetworkHelper.GetIpAddress(AppConfiguration.GetInstance.ServerAddress, AppConfiguration.GetInstance.WebServicePort, "http")))
         Try
-            Dim ret As String = wc.PostAsync("/api/v3/db/update?fileName=" & fileName & "&status=" & status, Nothing).Result.Content.ReadAsStringAsync().Result
+            Dim ret As String = wc.PostAsync("/api/v3/db/update?fileName=" & Uri.EscapeDataString(fileName) & "&status=" & status, Nothing).Result.Content.ReadAsStringAsync().Result
             If ret Is Nothing = False Then
                 Dim temp As Object = JsonConvert.DeserializeObject(Of ExpandoObject)(ret)
                 If temp.status <> "ok" Then
@@ -82,8 +83,9 @@ Public Class OwinManager : Implements IServiceManager
             End If
         Catch ex As Exception
             Return False
+        Finally
+            wc.Dispose()
         End Try
-        wc.Dispose()
         Return True
     End Function
 
@@ -117,19 +119,20 @@ Public Class OwinManager : Implements IServiceManager
         Catch ex As Exception
             Debug.WriteLine("Cannot close " & WebCoreHost & ".exe. Reason: " & ex.Message)
         End Try
-        ' Any failure here only writes a debug line. Once a process was held,
-        ' StatusChanged(Stopping) is still raised and Status is never moved on to Stopped.
+        ' Any failure here, such as a process that was killed above or ended by itself, only
+        ' writes a debug line. Once a process was held, it is let go and StatusChanged(Stopping)
+        ' is raised, and Status is never moved on to Stopped.
         If webCoreProcess IsNot Nothing Then
             Try
                 Debug.WriteLine("Trying to stop Owin web service...")
                 webCoreProcess.CloseMainWindow()
                 webCoreProcess.Kill()
-                Status = ServiceStatus.Stopping
-                webCoreProcess = Nothing
 
             Catch ex As Exception
                 Debug.WriteLine("Cannot close " & WebCoreHost & ".exe. Reason: " & ex.Message)
             End Try
+            Status = ServiceStatus.Stopping
+            webCoreProcess = Nothing
             RaiseEvent StatusChanged(ServiceStatus.Stopping)
         End If
     End Sub

@@ -52,7 +52,8 @@ Public Class ServiceManager : Implements IServiceManager
     ''' <summary>
     ''' Elevates if needed and rejects an empty or missing executable. It then starts the service if
     ''' its process is absent, and otherwise stops it with a kill as fallback. Every failure inside
-    ''' ends in a kill attempt.
+    ''' ends in a kill attempt. Returns True once the service runs after a start, or is stopped or
+    ''' killed after a stop.
     ''' </summary>
     Public Function Toggle() As Boolean Implements IServiceManager.Toggle
         ServiceHelper.RelaunchIfNotAdmin()
@@ -73,13 +74,15 @@ Public Class ServiceManager : Implements IServiceManager
                 If wm.IsProcessRunning(ServiceExecutable, ServicePath) Then
                     Status = ServiceStatus.Running
                     RaiseEvent StatusChanged(ServiceStatus.Running)
+                    Toggle = True
                 End If
             Else
                 Try
                     Status = ServiceStatus.Stopping
                     RaiseEvent StatusChanged(ServiceStatus.Stopping)
-                    wm.StopService("RCL WelroVo Tray")
+                    wm.StopService(ServiceName)
                     If wm.IsProcessRunning(ServiceExecutable, ServicePath) = False Then
+                        Status = ServiceStatus.Stopped
                         RaiseEvent StatusChanged(ServiceStatus.Stopped)
                     End If
                 Catch ex As Exception
@@ -98,17 +101,20 @@ Public Class ServiceManager : Implements IServiceManager
                     Catch exx As Exception
                     End Try
                 End Try
-                ' This kill runs whether or not the stop above worked. The final event therefore
+                ' A service still running after the stop above is killed. The final event then
                 ' comes from the KillProcess result: Killed or Error.
-                Status = ServiceStatus.Killing
-                RaiseEvent StatusChanged(ServiceStatus.Killing)
-                If wm.KillProcess(ServiceExecutable, ServicePath) Then
-                    Status = ServiceStatus.Killed
-                    RaiseEvent StatusChanged(ServiceStatus.Killed)
-                Else
-                    Status = ServiceStatus.[Error]
-                    RaiseEvent StatusChanged(ServiceStatus.[Error])
+                If wm.IsProcessRunning(ServiceExecutable, ServicePath) Then
+                    Status = ServiceStatus.Killing
+                    RaiseEvent StatusChanged(ServiceStatus.Killing)
+                    If wm.KillProcess(ServiceExecutable, ServicePath) Then
+                        Status = ServiceStatus.Killed
+                        RaiseEvent StatusChanged(ServiceStatus.Killed)
+                    Else
+                        Status = ServiceStatus.[Error]
+                        RaiseEvent StatusChanged(ServiceStatus.[Error])
+                    End If
                 End If
+                Toggle = Status <> ServiceStatus.[Error]
             End If
         Catch ex As Exception
             ' Any exception from the checks, start or stop falls back to a kill. If the kill
