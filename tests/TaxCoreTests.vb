@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Net
+Imports System.Security.Cryptography.X509Certificates
 Imports Newtonsoft.Json.Linq
 Imports WelroVo.Core
 Imports WelroVo.DataReader
@@ -51,6 +52,15 @@ Public Class TaxCoreTests
         Assert.Equal({"c1", "c2"}, JArray.Parse(commander.GetCommands()).Select(Function(c) CStr(c("commandId"))))
         TaxAuthorityCommander.Token = ""
         Assert.Equal("", commander.GetCommands())
+    End Sub
+
+    <Fact>
+    Public Sub NoTokenWithoutTheCertificateInTheUserStore()
+        Using store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+            store.Open(OpenFlags.ReadWrite)
+        End Using
+        TaxAuthorityCommander.Token = ""
+        Assert.Equal("", commander.GetToken())
     End Sub
 
     <Fact>

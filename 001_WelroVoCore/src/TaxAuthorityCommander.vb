@@ -62,6 +62,7 @@ Public Class TaxAuthorityCommander
         Dim data = esdc.ExportCertificate(AppConfiguration.GetInstance.PIN)
 
         Dim cert As X509Certificate2 = LoadMyCertificate(cn)
+        If cert Is Nothing Then Return Token
         cert.SetPinForPrivateKey(AppConfiguration.GetInstance.PIN)
         Dim key = cert.PrivateKey
 
