@@ -60,7 +60,9 @@ Public Class PackageTests
         Dim logic As New DownloadLogic(1, Nothing)
         Dim completed As New Threading.ManualResetEventSlim
         Dim reported As CloudFile = Nothing
-        AddHandler logic.DownloadComplete, Sub(status, file)
+        Dim status As CloudManager.CloudTransactionStatus
+        AddHandler logic.DownloadComplete, Sub(s, file)
+                                               status = s
                                                reported = file
                                                completed.Set()
                                            End Sub
@@ -69,11 +71,30 @@ Public Class PackageTests
         Assert.True(completed.Wait(10000))
         Assert.Same(project, reported)
         Assert.Equal("WebCoreHost", DownloadLogic.currentPayload.Name)
+        Assert.Equal(CloudManager.CloudTransactionStatus.OK, status)
         DownloadLogic.currentPayload = Nothing
         Assert.Equal("WelroVo_Owin.config", logic.SyncLocal(project).Applications(0).Config)
         Assert.Null(logic.ExtractAndLoad(Path.Combine(cloud, "missing.zip")))
         File.WriteAllText(Path.Combine(cloud, "note.zip"), "not a package")
         Assert.Null(logic.ExtractAndLoad(Path.Combine(cloud, "note.zip")))
+        ' A failed download, or a file that is no package, is reported as an error.
+        For Each name In {"missing.zip", "note.zip"}
+            completed.Reset()
+            logic.Sync(New CloudFile With {.Name = name})
+            Assert.True(completed.Wait(10000))
+            Assert.Equal(CloudManager.CloudTransactionStatus.Error, status)
+        Next
+        logic.SyncLocal(New CloudFile With {.Name = "missing.zip"})
+        Assert.Equal(CloudManager.CloudTransactionStatus.Error, status)
+        ' The extracted folder is the program's own, whatever the current folder.
+        Dim elsewhere = NewFolder()
+        Directory.CreateDirectory(Path.Combine(elsewhere, "files", "extracted"))
+        File.WriteAllText(Path.Combine(elsewhere, "files", "extracted", "keep.txt"), "")
+        Environment.CurrentDirectory = elsewhere
+        Assert.Equal("WebCoreHost", logic.ExtractAndLoad(Path.Combine(cloud, project.Name)).Name)
+        Environment.CurrentDirectory = Base
+        Assert.True(File.Exists(Path.Combine(elsewhere, "files", "extracted", "keep.txt")))
+        Assert.True(File.Exists(Path.Combine(Base, "files", "extracted", "data.json")))
     End Sub
 
     <Fact>
@@ -140,6 +161,10 @@ Public Class WebHelperTests
         Assert.Equal(FileVersionInfo.GetVersionInfo(WebHelper.WelroVoOwinSourcePath).FileVersion, desktop.Applications(0).Version)
         Assert.NotEqual("1.0.0.0", desktop.Version)
         Assert.Equal(Path.GetDirectoryName(WebHelper.WelroVoOwinSourcePath), desktop.Applications(0).Source)
+        WebHelper.FoxHoundSourcePath = WebHelper.WelroVoOwinSourcePath
+        Dim versioned = New WebHelper(WebHelper.ProjectType.WindowsServiceInstallation, True).JaltavelPayload
+        Assert.Equal(desktop.Version, versioned.Services(0).Applications(0).Version)
+        WebHelper.FoxHoundSourcePath = "/build/tray/WelroVoTray.exe"
         Dim service = New WebHelper(WebHelper.ProjectType.WindowsServiceInstallation).JaltavelPayload
         Assert.Equal("Northbridge WelroVo Tray", service.Services(0).Applications(0).Name)
         Assert.Equal({"/srv/tray", "/build/tray", "WelroVoTray.exe"}, {service.Services(0).Applications(0).PhysicalPath, service.Services(0).Applications(0).Source, service.Services(0).Applications(0).Executable})
@@ -173,5 +198,26 @@ Public Class WebHelperTests
         server.stop()
         Assert.Null(helper.Send(host, "invoice.json", ""))
         Assert.Null(helper.GetString(host, "invoice.json", ""))
+    End Sub
+
+    <Fact>
+    Public Sub GetStringAndGetSendBasicCredentials()
+        Dim host = "http://127.0.0.1:" & FreePort()
+        Dim listener As New HttpListener With {.AuthenticationSchemes = AuthenticationSchemes.Basic}
+        listener.Prefixes.Add(host & "/")
+        listener.Start()
+        Task.Run(Sub()
+                     For i = 1 To 2
+                         Dim context = listener.GetContext()
+                         Dim user = CType(context.User.Identity, HttpListenerBasicIdentity)
+                         Dim body = Text.Encoding.UTF8.GetBytes("{""fileName"":""" & user.Name & ":" & user.Password & """}")
+                         context.Response.OutputStream.Write(body, 0, body.Length)
+                         context.Response.Close()
+                     Next
+                 End Sub)
+        Dim helper As New WebHelper(WebHelper.ProjectType.WebServiceInstallation)
+        Assert.Equal("{""fileName"":""USERNAME:PASSWORD""}", helper.GetString(host, "invoice.json", ""))
+        Assert.Equal("USERNAME:PASSWORD", helper.Get(Of Invoice)(host, "invoice.json", "").fileName)
+        listener.Stop()
     End Sub
 End Class

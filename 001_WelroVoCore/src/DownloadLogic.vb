@@ -27,25 +27,25 @@ Public Class DownloadLogic
     Public Sub Sync(project As CloudFile)
         Dim cm As New CloudManager
         AddHandler cm.downloadFileComplete, Sub(status As CloudManager.CloudTransactionStatus, e As CommonAPI.CloudFile)
-                                                ' DownloadComplete is raised only for an OK status
-                                                ' with a non-null file. Any other outcome raises no
-                                                ' event at all, so a caller waiting on it is never
-                                                ' told of a failure.
+                                                ' DownloadComplete is raised for every outcome: OK
+                                                ' once the package is loaded, Error when the download
+                                                ' failed, brought no file or the file is no valid
+                                                ' package. The event carries the project passed to
+                                                ' Sync, not the file object reported by the cloud
+                                                ' manager.
                                                 If status = CloudManager.CloudTransactionStatus.OK Then
                                                     If e IsNot Nothing Then
                                                         Dim filePath = Utilities.GetDownloadPath(e)
-                                                        ' ExtractAndLoad returns Nothing when the file is
-                                                        ' missing or fails validation, and OK is still
-                                                        ' raised next, so handlers must check currentPayload
-                                                        ' before installing.
                                                         currentPayload = ExtractAndLoad(filePath)
                                                         cm.Client.Dispose()
                                                         cm = Nothing
-                                                        ' The event carries the project passed to Sync, not
-                                                        ' the file object reported by the cloud manager.
-                                                        RaiseEvent DownloadComplete(CloudManager.CloudTransactionStatus.OK, project)
+                                                        RaiseEvent DownloadComplete(If(currentPayload Is Nothing, CloudManager.CloudTransactionStatus.Error, CloudManager.CloudTransactionStatus.OK), project)
+                                                        Return
                                                     End If
                                                 End If
+                                                cm.Client.Dispose()
+                                                cm = Nothing
+                                                RaiseEvent DownloadComplete(CloudManager.CloudTransactionStatus.Error, project)
                                             End Sub
         AddHandler cm.OnDownloadProgress, Sub(totalFileSize As Long?, totalBytesDownloaded As Long, progressPercentage As Double?)
                                               RaiseEvent DownloadProgress(totalFileSize, totalBytesDownloaded, progressPercentage)
@@ -58,7 +58,7 @@ Public Class DownloadLogic
         ' backslash for this to resolve inside the base directory.
         Dim filePath = AppDomain.CurrentDomain.BaseDirectory & Utilities.GetDownloadPath(project)
         currentPayload = ExtractAndLoad(filePath)
-        RaiseEvent DownloadComplete(CloudManager.CloudTransactionStatus.OK, project)
+        RaiseEvent DownloadComplete(If(currentPayload Is Nothing, CloudManager.CloudTransactionStatus.Error, CloudManager.CloudTransactionStatus.OK), project)
         Return currentPayload
     End Function
 
@@ -70,9 +70,8 @@ Public Class DownloadLogic
     Public Function ExtractAndLoad(file As String) As JaltavelPayload
         Dim fs As New FileServices
         ' The folder is emptied before the file check, so a missing file still leaves the
-        ' extracted folder empty. The path is relative and resolves against the process working
-        ' directory.
-        fs.deleteAllFilesAndSubfolders("files\extracted")
+        ' extracted folder empty. It is the one under the base directory that the installers use.
+        fs.deleteAllFilesAndSubfolders(AppDomain.CurrentDomain.BaseDirectory & "\files\extracted")
         If IO.File.Exists(file) Then
             Dim payload = Compression.ExtractAndValidateProject(file, Nothing, False, False)
             If payload IsNot Nothing Then
@@ -209,13 +208,14 @@ Public Class DownloadLogic
 
                 Dim fi As New System.IO.FileInfo(AppConfiguration.GetInstance.WebServicePath & "\Invoices\JaltavelData.db")
                 ' A zero-length file is treated as broken and replaced. If the delete succeeds and
-                ' the copy then fails, no database is left, and the error is swallowed.
+                ' the copy then fails, no database is left, and the error reaches the caller.
                 If fi.Length = 0 Then
                     ''The db file is broken so try to move a backup from src folder
                     Try
                         IO.File.Delete(AppConfiguration.GetInstance.WebServicePath & "\Invoices\JaltavelData.db")
                         IO.File.Copy(AppDomain.CurrentDomain.BaseDirectory & "\src\JaltavelData.db", AppConfiguration.GetInstance.WebServicePath & "\Invoices\JaltavelData.db")
                     Catch
+                        Throw
                     End Try
                 End If
             End If

@@ -78,7 +78,7 @@ Public Class WebHelper
             JaltavelPayload.Services(0).Applications(0).Name = "Northbridge WelroVo Tray"
             JaltavelPayload.Services(0).Applications(0).PhysicalPath = AppConfiguration.GetInstance.WinServicePath
             JaltavelPayload.Services(0).Applications(0).Source = IO.Path.GetDirectoryName(FoxHoundSourcePath)
-            JaltavelPayload.Services(0).Applications(0).Version = "1.0.0.0"
+            JaltavelPayload.Services(0).Applications(0).Version = appBinaryVersion
             JaltavelPayload.Services(0).Applications(0).Executable = "WelroVoTray.exe"
             JaltavelPayload.Services(0).Applications(0).Config = "WelroVoTray.config"
             JaltavelPayload.Version = appBinaryVersion
@@ -122,8 +122,9 @@ Public Class WebHelper
             End If
         Catch ex As Exception
 
+        Finally
+            httpClient.Dispose()
         End Try
-        httpClient.Dispose()
     End Function
     ''' <summary>
     ''' Returns the body deserialized as T. Any request or parse failure yields the default of T:
@@ -158,7 +159,7 @@ Public Class WebHelper
 
         Dim httpClient As New HttpClient()
         httpClient.BaseAddress = New Uri(host)
-        httpClient.DefaultRequestHeaders.Add("Authorization", "Basic " + Convert.ToBase64String(System.Text.Encoding.Default.GetBytes("USERNAME;PASSWORD")))
+        httpClient.DefaultRequestHeaders.Add("Authorization", "Basic " + Convert.ToBase64String(System.Text.Encoding.Default.GetBytes("USERNAME:PASSWORD")))
         Try
             Dim httpResponse As String = httpClient.GetStringAsync(endpoint).Result
             If httpResponse IsNot Nothing Then
@@ -182,7 +183,7 @@ Public Class WebHelper
 
         Dim httpClient As New HttpClient()
         httpClient.BaseAddress = New Uri(host)
-        httpClient.DefaultRequestHeaders.Add("Authorization", "Basic " + Convert.ToBase64String(System.Text.Encoding.Default.GetBytes("USERNAME;PASSWORD")))
+        httpClient.DefaultRequestHeaders.Add("Authorization", "Basic " + Convert.ToBase64String(System.Text.Encoding.Default.GetBytes("USERNAME:PASSWORD")))
         Try
             Dim httpResponse As String = httpClient.GetStringAsync(endpoint).Result
             If httpResponse IsNot Nothing Then

@@ -50,11 +50,12 @@ Namespace CommonAPI
 
     Public NotInheritable Class Compression
         ''' <summary>
-        ''' Unzips the package into files\extracted and loads its data.json; Nothing when the file
-        ''' is no zip or holds no payload. Password and flags are not used by this stand-in.
+        ''' Unzips the package into files\extracted under the program's folder, where the installers
+        ''' look, and loads its data.json; Nothing when the file is no zip or holds no payload.
+        ''' Password and flags are not used by this stand-in.
         ''' </summary>
         Public Shared Function ExtractAndValidateProject(file As String, password As String, overwrite As Boolean, removeArchive As Boolean) As JaltavelPayload
-            Dim target = Path.Combine("files", "extracted")
+            Dim target = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "files", "extracted")
             Try
                 ZipFile.ExtractToDirectory(file, target)
                 Return JsonConvert.DeserializeObject(Of JaltavelPayload)(IO.File.ReadAllText(Path.Combine(target, "data.json")))
