@@ -96,6 +96,7 @@ Partial Public Class AppConfiguration
 
             Else
 
+                settings.Remove(_settingsLower(binder.Name.ToLower()))
                 settings(binder.Name) = value
 
                 _settingsLower(binder.Name.ToLower()) = binder.Name

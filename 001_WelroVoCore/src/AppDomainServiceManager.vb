@@ -41,7 +41,7 @@ Public Class AppDomainServiceManager
 			_domainName = GetNewDomainName()
 			Try
 			_appDomainMgr.LoadAssembly(Me.ServiceName, _domainName)
-
+			Return True
 			Catch ex As Exception
 
 			End Try
@@ -51,6 +51,7 @@ Public Class AppDomainServiceManager
 			' stored at load time.
 			_appDomainMgr.UnloadAssembly(Me.ServiceName)
 			_appDomainMgr.UnloadDomain(_domainName)
+			Return True
 			Catch ex As Exception
 
 			End Try
@@ -63,7 +64,7 @@ Public Class AppDomainServiceManager
 			Try
 			_appDomainMgr.LoadAssembly(Me.ServiceName, _domainName)
 			Catch ex As Exception
-				
+				Throw
 			End Try
 			Exit Sub
 		End If

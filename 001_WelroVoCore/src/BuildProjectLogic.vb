@@ -57,10 +57,10 @@ Public Class BuildProjectLogic
 
         GlobalConfiguration.ProjectPath = AppDomain.CurrentDomain.BaseDirectory & "\src\WelroVoTray\"
 
+        CType(rclWindowsService.Services(0).Applications(0), CommonAPI.RclApp).PhysicalPath = "T:\LPFR\Service\"
+
         File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory & "\src\WelroVoTray\data.json",
                                                     rclWindowsService.Serialize)
-
-        CType(rclWindowsService.Services(0).Applications(0), CommonAPI.RclApp).PhysicalPath = "T:\LPFR\Service\"
 
         Dim uploadThread As New Thread(Sub()
 
@@ -135,17 +135,17 @@ Public Class BuildProjectLogic
 
                     Select Case config.Key.ToLower
                         Case "pac"
-                            config.Value = "YOUR_PAC"
+                            config.Value = AppConfiguration.GetInstance.PAC
                         Case "pin"
                             config.Value = AppConfiguration.GetInstance.PIN
                         Case "uid"
                             config.Value = AppConfiguration.GetInstance.UID
                         Case "manufacturer"
-                            config.Value = "MFR"
+                            config.Value = AppConfiguration.GetInstance.Manufacturer
                         Case "model"
-                            config.Value = "XMLBLAG"
+                            config.Value = AppConfiguration.GetInstance.Model
                         Case "serialnumber"
-                            config.Value = "68-001"
+                            config.Value = AppConfiguration.GetInstance.SerialNumber
                         Case "baseaddress"
                             config.Value = AppConfiguration.GetInstance.ServerAddress & ":" & AppConfiguration.GetInstance.WebServicePort & "/"
                         Case "smartcardclass"

@@ -22,7 +22,7 @@ Public Class FileSystemHelper
 
         Dim dInfo As New System.IO.DirectoryInfo([file])
         Dim dSecurity As System.Security.AccessControl.DirectorySecurity = dInfo.GetAccessControl()
-        dSecurity.AddAccessRule(New System.Security.AccessControl.FileSystemAccessRule(New System.Security.Principal.SecurityIdentifier(System.Security.Principal.WellKnownSidType.WorldSid, Nothing),
+        dSecurity.AddAccessRule(New System.Security.AccessControl.FileSystemAccessRule(System.Security.Principal.WindowsIdentity.GetCurrent().User,
                                                                          System.Security.AccessControl.FileSystemRights.FullControl,
                                                                          System.Security.AccessControl.InheritanceFlags.ContainerInherit Or System.Security.AccessControl.InheritanceFlags.ObjectInherit,
                                                                          System.Security.AccessControl.PropagationFlags.NoPropagateInherit,

@@ -2,7 +2,7 @@ Public Class NetworkHelper
     Public Shared Function GetIpAddress(host As String, port As String, Optional protocol As String = "http")
         If host = "*" Or host = "http://*" Then
             Return protocol + "://" + "localhost" + ":" + port
-        ElseIf Not host.StartsWith("http://") Then
+        ElseIf Not host.StartsWith("http://") And Not host.StartsWith("https://") Then
             Return protocol + "://" + host + ":" + port
         Else
             Return host + ":" + port

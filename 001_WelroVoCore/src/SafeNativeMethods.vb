@@ -18,8 +18,7 @@ Friend Module SafeNativeMethods
     ''' method call, and throws the appropriate Win32 exception if error code occurred.</remarks>
     Public Sub Execute(ByVal action As Func(Of Boolean))
         ' GetLastWin32Error returns the right code only if the wrapped call sets the last error.
-        ' DllImport sets it explicitly here, and Declare sets it by default. A Long result
-        ' converts to True when nonzero.
+        ' DllImport sets it explicitly here, and Declare sets it by default.
         If Not action() Then
             Throw New Win32Exception(Marshal.GetLastWin32Error())
         End If
@@ -100,7 +99,7 @@ Friend Module SafeNativeMethods
     ''' <remarks>This must be called before most other CryptoAPI
     ''' methods.</remarks>
     Public Declare Ansi Function CryptAcquireContext Lib "advapi32.dll" Alias "CryptAcquireContextA" (ByRef phProv As IntPtr, ByVal pszContainer As String, ByVal pszProvider As String, _
-    ByVal dwProvType As Long, ByVal dwFlags As Long) As Long
+    ByVal dwProvType As Integer, ByVal dwFlags As Integer) As Boolean
 
     ''' <summary>
     ''' Associates a cryptographic service provider (CSP) with an X509 certificate.

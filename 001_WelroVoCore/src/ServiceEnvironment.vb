@@ -24,7 +24,7 @@ Public Class ServiceEnvironment
 
     Public Function AddService(Name As String, Path As String, Executable As String, Config As String, Type As ServiceType) As ServiceDefinition
         If Not Me.Instances.ContainsKey(Name.ToLower) Then Me.Instances.Add(Name.ToLower, New ServiceDefinition With {.Name = Name, .Path = Path, .Executable = Executable, .Config = Config, .Type = Type})
-        Return Nothing
+        Return Me.Instances(Name.ToLower)
     End Function
 
     Public Interface IServiceDefinition

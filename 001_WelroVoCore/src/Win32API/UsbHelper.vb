@@ -49,9 +49,10 @@ Public Module UsbHelper
                 RaiseEvent UsbDeviceConnected(deviceId.ToString, serialNum, driverLetter)
             Else
                 ' A drive letter may not exist yet when the hub event arrives. The lookup is
-                ' retried up to six more times back to back, with no delay. If all attempts fail,
-                ' no event is raised.
+                ' retried up to six more times, half a second apart. If all attempts fail, no
+                ' event is raised.
                 For i = 0 To 5
+                    Threading.Thread.Sleep(500)
 
                     driverLetter = GetUsbDriverLetter()
                     If Not String.IsNullOrEmpty(driverLetter) Then
