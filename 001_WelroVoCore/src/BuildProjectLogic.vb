@@ -35,7 +35,7 @@ Public Class BuildProjectLogic
                                            CommonAPI.GlobalConfiguration.AppState.ftpServerUrl = "ftp://test.updates.example"
 
                                            AddHandler fileManager.ProgressChanged, AddressOf ftpProgress
-                                           GlobalConfiguration.ClientCode = CType(1, RCLClients.ClientCodes)
+                                           GlobalConfiguration.ClientCode = CType(AppConfiguration.GetInstance.ClientId, RCLClients.ClientCodes)
                                            Dim response = fileManager.PackAndUpload(CType(0, FTPManager.UploadType), GlobalConfiguration.ClientCode, GlobalConfiguration.ProjectPath, "uploads\" & rclOwin.Name & ".zip", "", "", "", AppConfiguration.GetInstance.UID)
 
 
@@ -71,7 +71,7 @@ Public Class BuildProjectLogic
                                            CommonAPI.GlobalConfiguration.AppState.ftpServerUrl = "ftp://test.updates.example"
 
                                            AddHandler fileManager.ProgressChanged, AddressOf ftpProgress
-                                           GlobalConfiguration.ClientCode = CType(1, RCLClients.ClientCodes)
+                                           GlobalConfiguration.ClientCode = CType(AppConfiguration.GetInstance.ClientId, RCLClients.ClientCodes)
                                            Dim response = fileManager.PackAndUpload(CType(0, FTPManager.UploadType), GlobalConfiguration.ClientCode, GlobalConfiguration.ProjectPath, "uploads\" & rclWindowsService.Name & ".zip", "", "", "", AppConfiguration.GetInstance.UID)
 
                                        End Sub)
