@@ -33,19 +33,17 @@ Public Class DownloadLogic
                                                 ' package. The event carries the project passed to
                                                 ' Sync, not the file object reported by the cloud
                                                 ' manager.
+                                                Dim result = CloudManager.CloudTransactionStatus.Error
                                                 If status = CloudManager.CloudTransactionStatus.OK Then
                                                     If e IsNot Nothing Then
                                                         Dim filePath = Utilities.GetDownloadPath(e)
                                                         currentPayload = ExtractAndLoad(filePath)
-                                                        cm.Client.Dispose()
-                                                        cm = Nothing
-                                                        RaiseEvent DownloadComplete(If(currentPayload Is Nothing, CloudManager.CloudTransactionStatus.Error, CloudManager.CloudTransactionStatus.OK), project)
-                                                        Return
+                                                        If currentPayload IsNot Nothing Then result = CloudManager.CloudTransactionStatus.OK
                                                     End If
                                                 End If
                                                 cm.Client.Dispose()
                                                 cm = Nothing
-                                                RaiseEvent DownloadComplete(CloudManager.CloudTransactionStatus.Error, project)
+                                                RaiseEvent DownloadComplete(result, project)
                                             End Sub
         AddHandler cm.OnDownloadProgress, Sub(totalFileSize As Long?, totalBytesDownloaded As Long, progressPercentage As Double?)
                                               RaiseEvent DownloadProgress(totalFileSize, totalBytesDownloaded, progressPercentage)
