@@ -5,7 +5,7 @@ Imports System.Security.Cryptography
 ''' AES-CBC helpers. EncryptByteArray writes the IV followed by the ciphertext, and DecryptByteArray
 ''' expects that same layout.
 ''' </summary>
-Friend Class AexExtended
+Friend Class AesExtended
 
     Public Shared Function EncryptByteArray(key As Byte(), ByRef IVRef As Byte(), secret As Byte()) As Byte()
 
