@@ -73,10 +73,9 @@ Public Class TaxAuthorityCommander
             handler.ClientCertificates.Add(cert)
 
             Dim uri = ApiAddress
-            ' 3072 is the value of SecurityProtocolType.Tls12. These ServicePointManager settings
-            ' are process-wide and apply to connections opened after this point, including those
-            ' from other methods.
-            ServicePointManager.SecurityProtocol = 3072
+            ' These ServicePointManager settings are process-wide and apply to connections opened
+            ' after this point, including those from other methods.
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             ServicePointManager.Expect100Continue = True
             ServicePointManager.DefaultConnectionLimit = 9999
 
@@ -168,7 +167,7 @@ Public Class TaxAuthorityCommander
             handler.ClientCertificates.Add(cert)
 
             Dim uri = ApiAddress
-            ServicePointManager.SecurityProtocol = 3072
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             ServicePointManager.Expect100Continue = True
             ServicePointManager.DefaultConnectionLimit = 9999
 
@@ -199,7 +198,7 @@ Public Class TaxAuthorityCommander
         Using handler As New WebRequestHandler()
 
             Dim uri = ApiAddress
-            ServicePointManager.SecurityProtocol = 3072
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             ServicePointManager.Expect100Continue = True
             ServicePointManager.DefaultConnectionLimit = 9999
 
@@ -239,7 +238,7 @@ Public Class TaxAuthorityCommander
         Using handler As New WebRequestHandler()
 
             Dim uri = ApiAddress
-            ServicePointManager.SecurityProtocol = 3072
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             ServicePointManager.Expect100Continue = True
             ServicePointManager.DefaultConnectionLimit = 9999
 
@@ -272,7 +271,7 @@ Public Class TaxAuthorityCommander
             handler.ClientCertificates.Add(cert)
 
             Dim uri = ApiAddress
-            ServicePointManager.SecurityProtocol = 3072
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             ServicePointManager.Expect100Continue = True
             ServicePointManager.DefaultConnectionLimit = 9999
 
@@ -319,7 +318,7 @@ Public Class TaxAuthorityCommander
             handler.ClientCertificates.Add(cert)
 
             Dim uri = ApiAddress
-            ServicePointManager.SecurityProtocol = 3072
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             ServicePointManager.Expect100Continue = True
             ServicePointManager.DefaultConnectionLimit = 9999
 
