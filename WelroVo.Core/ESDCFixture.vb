@@ -103,8 +103,6 @@ Public Class ESDCFixture
         ' Only SW1 is checked. 144 is 0x90, so any 90xx status word counts as success and SW2 is
         ' ignored.
         If Not SW1 = 144 Then
-            Dim ErrMsg As String = "PIN is not ok. SW1: " + CStr(SW1) + ",SW2: " + CStr(SW2) + ",Rest: " + CStr(StatusWord)
-
             Return False
         End If
 
@@ -140,7 +138,7 @@ Public Class ESDCFixture
             End If
         Else
             ' True releases the context when the reader is disposed.
-            Return New IsoReader(CType(hContext, ISCardContext), True)
+            Return New IsoReader(hContext, True)
         End If
     End Function
 
@@ -198,7 +196,7 @@ Public Class ESDCFixture
 
     Function PINVerify(reader As IIsoReader, PIN As String) As CommandApdu
         ' The data field holds the four PIN digits from GetIntArray, one byte each.
-        Dim setNumberap = New CommandApdu(IsoCase.Case3Short, reader.ActiveProtocol) With {
+        Dim cmd = New CommandApdu(IsoCase.Case3Short, reader.ActiveProtocol) With {
             .CLA = &H88,
             .INS = 17,
             .P1 = &H4,
@@ -206,11 +204,11 @@ Public Class ESDCFixture
             .Data = GetIntArray(PIN)
         }
 
-        Return setNumberap
+        Return cmd
     End Function
 
     Function ExportInternaldata(reader As IIsoReader, PIN As String) As CommandApdu
-        Dim getTimeOfCounteringAp = New CommandApdu(IsoCase.Case2Extended, reader.ActiveProtocol) With {
+        Dim cmd = New CommandApdu(IsoCase.Case2Extended, reader.ActiveProtocol) With {
             .CLA = &H88,
             .INS = 18,
             .P1 = &H4,
@@ -218,11 +216,11 @@ Public Class ESDCFixture
             .Data = New Byte(-1) {}
         }
 
-        Return getTimeOfCounteringAp
+        Return cmd
     End Function
 
     Function StartAudit(reader As IIsoReader, PIN As String) As CommandApdu
-        Dim getTimeOfCounteringAp = New CommandApdu(IsoCase.Case2Extended, reader.ActiveProtocol) With {
+        Dim cmd = New CommandApdu(IsoCase.Case2Extended, reader.ActiveProtocol) With {
             .CLA = &H88,
             .INS = 33,
             .P1 = &H4,
@@ -230,10 +228,10 @@ Public Class ESDCFixture
             .Data = New Byte(-1) {}
         }
 
-        Return getTimeOfCounteringAp
+        Return cmd
     End Function
     Function EndAudit(reader As IIsoReader, payload As Integer) As CommandApdu
-        Dim getTimeOfCounteringAp = New CommandApdu(IsoCase.Case3Extended, reader.ActiveProtocol) With {
+        Dim cmd = New CommandApdu(IsoCase.Case3Extended, reader.ActiveProtocol) With {
             .CLA = &H88,
             .INS = &H20,
             .P1 = &H4,
@@ -241,10 +239,10 @@ Public Class ESDCFixture
             .Data = New Byte(-1) {}
         }
 
-        Return getTimeOfCounteringAp
+        Return cmd
     End Function
     Function ExportTaxCorePublicKey(reader As IIsoReader, PIN As String) As CommandApdu
-        Dim getTimeOfCounteringAp = New CommandApdu(IsoCase.Case2Extended, reader.ActiveProtocol) With {
+        Dim cmd = New CommandApdu(IsoCase.Case2Extended, reader.ActiveProtocol) With {
             .CLA = &H88,
             .INS = &H7,
             .P1 = &H4,
@@ -252,12 +250,12 @@ Public Class ESDCFixture
             .Data = New Byte(-1) {}
         }
 
-        Return getTimeOfCounteringAp
+        Return cmd
     End Function
 
 
     Function SignInvoiceCommand(reader As IIsoReader, data() As Byte) As CommandApdu
-        Dim getTimeOfCounteringAp = New CommandApdu(IsoCase.Case4Extended, reader.ActiveProtocol) With {
+        Dim cmd = New CommandApdu(IsoCase.Case4Extended, reader.ActiveProtocol) With {
             .CLA = &H88,
             .INS = &H13,
             .P1 = &H4,
@@ -265,11 +263,11 @@ Public Class ESDCFixture
             .Data = data
         }
 
-        Return getTimeOfCounteringAp
+        Return cmd
     End Function
 
     Function ExportCertificate(reader As IIsoReader, data() As Byte) As CommandApdu
-        Dim getTimeOfCounteringAp = New CommandApdu(IsoCase.Case4Extended, reader.ActiveProtocol) With {
+        Dim cmd = New CommandApdu(IsoCase.Case4Extended, reader.ActiveProtocol) With {
             .CLA = &H88,
             .INS = &H4,
             .P1 = &H4,
@@ -277,18 +275,18 @@ Public Class ESDCFixture
             .Data = New Byte(-1) {}
         }
 
-        Return getTimeOfCounteringAp
+        Return cmd
     End Function
 
     Function GetApiVersion(reader As IIsoReader, data() As Byte) As CommandApdu
-        Dim getTimeOfCounteringAp = New CommandApdu(IsoCase.Case4Extended, reader.ActiveProtocol) With {
+        Dim cmd = New CommandApdu(IsoCase.Case4Extended, reader.ActiveProtocol) With {
             .CLA = &H88,
             .INS = &H9,
             .P1 = &H4,
             .P2 = &H0
         }
 
-        Return getTimeOfCounteringAp
+        Return cmd
     End Function
 
     Private Function ConvertUInt64To8ByteBigEndianArray(counter As ULong) As Byte()
