@@ -67,8 +67,6 @@ Partial Public Class AppConfiguration
 
             If _settingsLower.ContainsKey(binder.Name.ToLower()) Then
 
-                Dim k = _settingsLower(binder.Name.ToLower())
-
                 result = settings(_settingsLower(binder.Name.ToLower()))
 
                 Return True

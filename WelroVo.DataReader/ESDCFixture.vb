@@ -81,9 +81,6 @@ Public Class ESDCFixture
     Public Function ValidateAPDUResponse(ByVal SW1 As Integer, ByVal SW2 As Integer, ByVal StatusWord As Integer) As Boolean
 
         If SW1 <> 144 Then
-            Dim error_message As String = "PIN is not ok. SW1: " & SW1 & ",SW2: " & SW2 & ",Rest: " & StatusWord
-            error_message += ", SW1 Hex" & Convert.ToInt32(SW1).ToString("X")
-            error_message += ", SW2 Hex: " & Convert.ToInt32(SW2).ToString("X")
             Return False
         End If
 
