@@ -96,13 +96,10 @@ Public Class SmartCardManager
     ''' change.
     ''' </summary>
     Sub CheckSmartCard()
-        Dim sdcFixture As ISDCFixture = GetSdcFixture()
 
         Try
 
             If Not String.IsNullOrEmpty(GetInfo()) Then
-                If Not CardStatus Then
-                End If
 
                 CardStatus = True
                 Status = ServiceStatus.Running
@@ -133,15 +130,9 @@ Public Class SmartCardManager
         Dim sdcFixture As ISDCFixture = GetSdcFixture()
         Dim sdcInfo = sdcFixture.ExportCertificate(Core.AppConfiguration.GetInstance().PIN)
         If sdcInfo IsNot Nothing Then
-            Dim str = System.Text.Encoding.UTF8.GetString(sdcInfo)
             Dim rtnStr As New Text.StringBuilder
             Dim cert As System.Security.Cryptography.X509Certificates.X509Certificate2 = New System.Security.Cryptography.X509Certificates.X509Certificate2(sdcInfo)
-            Dim x = cert.GetIssuerName()
-            Dim issuer = cert.Issuer
-            Dim sigAlgo = ""
-            Dim publicKeyAlgo = cert.PublicKey.EncodedKeyValue.Oid
             Dim extension = cert.Extensions(2)
-            Dim extensionStr = extension.Oid.FriendlyName
 
             ' The subject is split on commas, so a value that contains a comma is cut short. Only
             ' the text between the first and second "=" is kept, e.g. " L=Town" gives "Town" and
