@@ -99,8 +99,8 @@ Public Class DownloadLogic
         Catch ex As Exception
             Debugger.Log(ex.Message)
         End Try
-        CType(currentPayload.Sites.Item(0).Applications.Item(0), JaltavelApp).Source = AppDomain.CurrentDomain.BaseDirectory & "\files\extracted\data\WelroVo"
-        CType(currentPayload.Sites.Item(0).Applications.Item(0), JaltavelApp).PhysicalPath = AppConfiguration.GetInstance.WebServicePath
+        currentPayload.Sites.Item(0).Applications.Item(0).Source = AppDomain.CurrentDomain.BaseDirectory & "\files\extracted\data\WelroVo"
+        currentPayload.Sites.Item(0).Applications.Item(0).PhysicalPath = AppConfiguration.GetInstance.WebServicePath
         currentPayload.Install(True, False, False, False)
         If IO.Directory.Exists(System.IO.Path.Combine(AppConfiguration.GetInstance.WebServicePath, "Audit")) = False Then
             IO.Directory.CreateDirectory(System.IO.Path.Combine(AppConfiguration.GetInstance.WebServicePath, "Audit"))
@@ -158,15 +158,14 @@ Public Class DownloadLogic
     End Sub
     Public Shared Sub InstallWindowsService()
         If IO.Directory.Exists(AppConfiguration.GetInstance.WinServicePath) = False Then
-            Dim winFolder = AppConfiguration.GetInstance.WinServicePath
             IO.Directory.CreateDirectory(AppConfiguration.GetInstance.WinServicePath)
         End If
         GlobalConfiguration.ProjectPath = AppDomain.CurrentDomain.BaseDirectory & "\files\extracted"
         currentPayload.ProjectPath = AppDomain.CurrentDomain.BaseDirectory & "\files\extracted"
         currentPayload.ForcePhysicalPath(AppDomain.CurrentDomain.BaseDirectory & "\files\extracted")
         GlobalConfiguration.ProjectPath = AppDomain.CurrentDomain.BaseDirectory & "\files\extracted\"
-        CType(currentPayload.Services.Item(0).Applications.Item(0), JaltavelApp).Source = AppDomain.CurrentDomain.BaseDirectory & "\files\extracted\data\JALTAVEL WelroVo Tray"
-        CType(currentPayload.Services.Item(0).Applications.Item(0), JaltavelApp).PhysicalPath = AppConfiguration.GetInstance.WinServicePath
+        currentPayload.Services.Item(0).Applications.Item(0).Source = AppDomain.CurrentDomain.BaseDirectory & "\files\extracted\data\JALTAVEL WelroVo Tray"
+        currentPayload.Services.Item(0).Applications.Item(0).PhysicalPath = AppConfiguration.GetInstance.WinServicePath
         ' Serialized after Source and PhysicalPath are set, so data.json records the service
         ' paths.
         Dim jsonData = currentPayload.Serialize
@@ -176,7 +175,7 @@ Public Class DownloadLogic
             Debugger.Log("Trying to uninstall service..")
             ' Uninstalls only when a service with this name is present. Any error is logged and
             ' the install still proceeds.
-            If winMan.CheckIsInstalled(CType(currentPayload.Services.Item(0).Applications.Item(0), JaltavelApp).Name) = True Then
+            If winMan.CheckIsInstalled(currentPayload.Services.Item(0).Applications.Item(0).Name) = True Then
                 currentPayload.Uninstall(False)
             End If
 
