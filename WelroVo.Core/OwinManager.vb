@@ -77,8 +77,6 @@ Public Class OwinManager : Implements IServiceManager
             Dim ret As String = wc.PostAsync("/api/v3/db/update?fileName=" & Uri.EscapeDataString(fileName) & "&status=" & status, Nothing).Result.Content.ReadAsStringAsync().Result
             If ret Is Nothing = False Then
                 Dim temp As Object = JsonConvert.DeserializeObject(Of ExpandoObject)(ret)
-                If temp.status <> "ok" Then
-                End If
                 Return temp.status = "ok"
             End If
         Catch ex As Exception
@@ -203,8 +201,6 @@ Public Class OwinManager : Implements IServiceManager
             End If
 
             processInfo.WorkingDirectory = AppConfiguration.GetInstance.WebServicePath
-            webCoreProcess = New Process()
-            webCoreProcess.StartInfo = processInfo
             webCoreProcess = Process.Start(processInfo)
             ' Running is reported as soon as the process is created, without waiting for the
             ' service to answer on its port.
