@@ -83,27 +83,27 @@ Public Class WebServiceManager
     ''' does not come from ServiceName.
     ''' </summary>
     Public Function Toggle() As Boolean Implements IServiceManager.Toggle
-        Dim windowsManager As New CommonAPI.Management.WebManager()
+        Dim webManager As New CommonAPI.Management.WebManager()
         ServiceHelper.RelaunchIfNotAdmin()
 
         Dim rtn As Boolean
 
-        If windowsManager.doesSiteExists("WelroVo") Then
+        If webManager.doesSiteExists("WelroVo") Then
             Dim WelroVoSite As CommonAPI.JaltavelSite
             Dim currentState As String
-            WelroVoSite = windowsManager.GetSite("WelroVo")
-            currentState = windowsManager.GetSiteState("WelroVo").ToString()
+            WelroVoSite = webManager.GetSite("WelroVo")
+            currentState = webManager.GetSiteState("WelroVo").ToString()
             ' The state is compared as text, so any other state string leads to a start.
             If currentState <> "Running" And currentState <> "Started" Then
 
-                windowsManager.StartSite("WelroVo")
+                webManager.StartSite("WelroVo")
                 ' Reports Starting rather than Running because this method does not confirm that
                 ' the site finished starting.
                 Status = ServiceStatus.Starting
                 RaiseEvent StatusChanged(ServiceStatus.Starting)
                 rtn = True
             Else
-                windowsManager.StopSite("WelroVo")
+                webManager.StopSite("WelroVo")
                 Status = ServiceStatus.Stopped
                 RaiseEvent StatusChanged(ServiceStatus.Stopped)
                 rtn = True
