@@ -208,12 +208,8 @@ Public Class DownloadLogic
                 ' the copy then fails, no database is left, and the error reaches the caller.
                 If fi.Length = 0 Then
                     ''The db file is broken so try to move a backup from src folder
-                    Try
-                        IO.File.Delete(AppConfiguration.GetInstance.WebServicePath & "\Invoices\JaltavelData.db")
-                        IO.File.Copy(AppDomain.CurrentDomain.BaseDirectory & "\src\JaltavelData.db", AppConfiguration.GetInstance.WebServicePath & "\Invoices\JaltavelData.db")
-                    Catch
-                        Throw
-                    End Try
+                    IO.File.Delete(AppConfiguration.GetInstance.WebServicePath & "\Invoices\JaltavelData.db")
+                    IO.File.Copy(AppDomain.CurrentDomain.BaseDirectory & "\src\JaltavelData.db", AppConfiguration.GetInstance.WebServicePath & "\Invoices\JaltavelData.db")
                 End If
             End If
 
